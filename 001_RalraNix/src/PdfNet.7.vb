@@ -690,21 +690,4 @@ Partial Public Class PdfNet
     End Function
 #End Region
 
-#Region "Compatibilidad"
-
-    <System.Runtime.InteropServices.ComVisible(True)> _
-    Public Function firmarYEncriptarPDF(ByVal rutaPDF As String, ByVal rutaCertificado As String, ByVal Password As String,
-                                            ByVal passwordEncriptacionPropietario As String, _
-                                           ByVal passwordEncriptacionUsuario As String) As Integer
-
-
-        ' Keeps the older call with a certificate file and password. It always passes False for
-        ' the visible-signature flag.
-        Return firmarYEncriptarPDF(rutaPDF, rutaCertificado, Password, False, _
-                                   passwordEncriptacionPropietario, passwordEncriptacionUsuario)
-
-    End Function
-
-#End Region
-
 End Class
