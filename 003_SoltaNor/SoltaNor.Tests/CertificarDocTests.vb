@@ -1,0 +1,113 @@
+Imports System.Security.Cryptography.Pkcs
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Text
+Imports Xunit
+
+Public Class CertificarDocTests
+    Implements IClassFixture(Of AlmacenPropio)
+
+    Private Shared ReadOnly Datos As Byte() = Encoding.UTF8.GetBytes("contenido de prueba")
+    Private ReadOnly cert As X509Certificate2
+
+    Public Sub New(ByVal almacen As AlmacenPropio)
+        cert = almacen.Cert
+    End Sub
+
+    Private Function Firmado() As Byte()
+        Dim salida As Byte() = Nothing
+        Assert.Equal(0, CertificarDoc.FirmarDatos(cert.SerialNumber, Datos, salida))
+        Return salida
+    End Function
+
+    <Fact>
+    Public Sub SeleccionarCertificado_Da1ConElAlmacenVacioY500AlMostrarLaLista()
+        ' Mono's X509Store() opens the store "MY", not "My" where the fixture put the certificate.
+        Dim elegido As String = Nothing
+        Assert.Equal(1, CertificarDoc.SeleccionarCertificado(elegido))
+        Assert.Equal("El almacén de certificados está vacío", CertificarDoc.CasoError(1))
+
+        Using store As New X509Store("MY")
+            store.Open(OpenFlags.ReadWrite)
+            store.Add(cert)
+        End Using
+        ' Mono's X509Certificate2UI.SelectFromCollection is not implemented.
+        Assert.Equal(500, CertificarDoc.SeleccionarCertificado(elegido))
+        Assert.Equal("The method or operation is not implemented.", CertificarDoc.CasoError(500))
+        Assert.Null(elegido)
+    End Sub
+
+    <Fact>
+    Public Sub EncriptarDatos_CifraParaElCertificado()
+        Dim cifrado As Byte() = Nothing
+        Assert.Equal(0, CertificarDoc.EncriptarDatos(cert.SerialNumber, Datos, cifrado))
+
+        Dim sobre As New EnvelopedCms()
+        sobre.Decode(cifrado)
+        sobre.Decrypt(New X509Certificate2Collection(cert))
+        Assert.Equal(Datos, sobre.ContentInfo.Content)
+    End Sub
+
+    <Fact>
+    Public Sub DesEncriptarDatos_Da500PorqueMonoNoHallaElDestinatarioEnElAlmacen()
+        ' Mono's EnvelopedCms.Decrypt(RecipientInfo) takes the certificates of My from a store
+        ' it has already closed, and closing empties that list.
+        Dim cifrado As Byte() = Nothing, claro As Byte() = Nothing
+        Assert.Equal(0, CertificarDoc.EncriptarDatos(cert.SerialNumber, Datos, cifrado))
+        Assert.Equal(500, CertificarDoc.DesEncriptarDatos(cifrado, claro))
+        Assert.Equal("The enveloped-data message does not contain the specified recipient.", CertificarDoc.CasoError(500))
+        Assert.Null(claro)
+    End Sub
+
+    <Fact>
+    Public Sub FirmarDatos_FirmaConElCertificadoYLlevaLosDatos()
+        Dim firma As New SignedCms()
+        firma.Decode(Firmado())
+        Assert.Equal(cert.Thumbprint, firma.SignerInfos(0).Certificate.Thumbprint)
+        Assert.Equal(Datos, firma.ContentInfo.Content)
+    End Sub
+
+    <Fact>
+    Public Sub VerificarFirma_DaCorrectaUnaFirmaValida()
+        Dim correcta As Boolean = False
+        Assert.Equal(0, CertificarDoc.VerificarFirma(Firmado(), correcta))
+        Assert.True(correcta)
+    End Sub
+
+    <Fact>
+    Public Sub ExtraerDatosFirmados_DevuelveLosDatos()
+        Dim salida As Byte() = Nothing
+        Assert.Equal(0, CertificarDoc.ExtraerDatosFirmados(Firmado(), salida))
+        Assert.Equal(Datos, salida)
+    End Sub
+
+    <Fact>
+    Public Sub SerieDesconocida_Da2()
+        Dim salida As Byte() = Nothing
+        Assert.Equal(2, CertificarDoc.FirmarDatos("0BADC0DE", Datos, salida))
+        Assert.Equal(2, CertificarDoc.EncriptarDatos("0BADC0DE", Datos, salida))
+        Assert.Equal("No se ha encontrado el certificado especificado", CertificarDoc.CasoError(2))
+        Assert.Null(salida)
+    End Sub
+
+    <Fact>
+    Public Sub FirmaAlterada_NoEsCorrectaYNoSeExtrae()
+        ' The last byte belongs to the signature value.
+        Dim firmado As Byte() = Me.Firmado(), salida As Byte() = Nothing
+        firmado(firmado.Length - 1) = firmado(firmado.Length - 1) Xor CByte(1)
+        Dim correcta As Boolean = True
+        Assert.Equal(0, CertificarDoc.VerificarFirma(firmado, correcta))
+        Assert.False(correcta)
+        Assert.Equal(3, CertificarDoc.ExtraerDatosFirmados(firmado, salida))
+        Assert.Equal("No se ha podido comprobar la firma", CertificarDoc.CasoError(3))
+        Assert.Null(salida)
+    End Sub
+
+    <Fact>
+    Public Sub CasoError_500DaElMensajeGuardadoYFueraDeRangoLanza()
+        Dim salida As Byte() = Nothing
+        Dim esperado As String = Assert.ThrowsAny(Of Exception)(Sub() Call New SignedCms().Decode(Nothing)).Message
+        Assert.Equal(500, CertificarDoc.ExtraerDatosFirmados(Nothing, salida))
+        Assert.Equal(esperado, CertificarDoc.CasoError(500))
+        Assert.Throws(Of IndexOutOfRangeException)(Function() CertificarDoc.CasoError(4))
+    End Sub
+End Class
