@@ -11,6 +11,8 @@ Public Class AlmacenPropio
 
     Public ReadOnly Carpeta As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Public ReadOnly Cert As X509Certificate2
+    ''' <summary>Another self-signed certificate with its key, neither in the store nor trusted.</summary>
+    Public ReadOnly Ajeno As X509Certificate2
 
     Public Sub New()
         Directory.CreateDirectory(Carpeta)
@@ -18,19 +20,20 @@ Public Class AlmacenPropio
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Carpeta)
         ' Mono's key store cannot load an RSA key one of whose private parts starts with a zero
         ' byte ("Incomplete private key - missing CRT."), so such a key is made again.
-        Do
-            Ejecutar("openssl req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=Prueba -keyout k.pem -out c.pem && " &
-                     "openssl pkcs12 -export -legacy -in c.pem -inkey k.pem -out c.pfx -passout pass:clave")
-        Loop Until ClaveValida()
+        Cert = Crear("c")
         Ejecutar("openssl x509 -in c.pem -outform DER -out c.cer && certmgr -add -c My c.cer && " &
                  "certmgr -importKey -c -p clave My c.pfx && cert-sync --user c.pem")
-        Cert = New X509Certificate2(Path.Combine(Carpeta, "c.pfx"), "clave")
+        Ajeno = Crear("a")
     End Sub
 
-    Private Function ClaveValida() As Boolean
-        Dim pfx As New X509Certificate2(Path.Combine(Carpeta, "c.pfx"), "clave", X509KeyStorageFlags.Exportable)
-        Dim clave As RSAParameters = CType(pfx.PrivateKey, RSA).ExportParameters(True)
-        Return Array.TrueForAll({clave.D, clave.DP, clave.DQ, clave.InverseQ}, Function(parte) parte(0) <> 0)
+    Private Function Crear(ByVal nombre As String) As X509Certificate2
+        Do
+            Ejecutar(String.Format("openssl req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=Prueba -keyout {0}.key -out {0}.pem && " &
+                     "openssl pkcs12 -export -legacy -in {0}.pem -inkey {0}.key -out {0}.pfx -passout pass:clave", nombre))
+            Dim pfx As New X509Certificate2(Path.Combine(Carpeta, nombre & ".pfx"), "clave", X509KeyStorageFlags.Exportable)
+            Dim clave As RSAParameters = CType(pfx.PrivateKey, RSA).ExportParameters(True)
+            If Array.TrueForAll({clave.D, clave.DP, clave.DQ, clave.InverseQ}, Function(parte) parte(0) <> 0) Then Return pfx
+        Loop
     End Function
 
     Private Sub Ejecutar(ByVal ordenes As String)

@@ -7,10 +7,11 @@ Public Class CertificarDocTests
     Implements IClassFixture(Of AlmacenPropio)
 
     Private Shared ReadOnly Datos As Byte() = Encoding.UTF8.GetBytes("contenido de prueba")
-    Private ReadOnly cert As X509Certificate2
+    Private ReadOnly cert, ajeno As X509Certificate2
 
     Public Sub New(ByVal almacen As AlmacenPropio)
         cert = almacen.Cert
+        ajeno = almacen.Ajeno
     End Sub
 
     Private Function Firmado() As Byte()
@@ -90,16 +91,21 @@ Public Class CertificarDocTests
     End Sub
 
     <Fact>
-    Public Sub FirmaAlterada_NoEsCorrectaYNoSeExtrae()
+    Public Sub FirmaAlteradaONoConfiable_NoEsCorrectaYNoSeExtrae()
         ' The last byte belongs to the signature value.
-        Dim firmado As Byte() = Me.Firmado(), salida As Byte() = Nothing
-        firmado(firmado.Length - 1) = firmado(firmado.Length - 1) Xor CByte(1)
-        Dim correcta As Boolean = True
-        Assert.Equal(0, CertificarDoc.VerificarFirma(firmado, correcta))
-        Assert.False(correcta)
-        Assert.Equal(3, CertificarDoc.ExtraerDatosFirmados(firmado, salida))
-        Assert.Equal("No se ha podido comprobar la firma", CertificarDoc.CasoError(3))
-        Assert.Null(salida)
+        Dim alterada As Byte() = Firmado()
+        alterada(alterada.Length - 1) = alterada(alterada.Length - 1) Xor CByte(1)
+        ' A sound signature by a certificate whose chain reaches no trusted root.
+        Dim ajena As New SignedCms(New ContentInfo(Datos))
+        ajena.ComputeSignature(New CmsSigner(ajeno))
+        For Each firmado As Byte() In {alterada, ajena.Encode()}
+            Dim correcta As Boolean = True, salida As Byte() = Nothing
+            Assert.Equal(0, CertificarDoc.VerificarFirma(firmado, correcta))
+            Assert.False(correcta)
+            Assert.Equal(3, CertificarDoc.ExtraerDatosFirmados(firmado, salida))
+            Assert.Equal("No se ha podido comprobar la firma", CertificarDoc.CasoError(3))
+            Assert.Null(salida)
+        Next
     End Sub
 
     <Fact>

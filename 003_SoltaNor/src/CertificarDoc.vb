@@ -157,7 +157,7 @@ Public Module CertificarDoc
             ' Comprobamos que se ha firmado con un certificado válido 
             'cuya cadena de confianza llega hasta un certificado raíz
             'de confianza
-            objSignedCms.CheckSignature(True)
+            objSignedCms.CheckSignature(False)
         Catch ex As CryptographicException
             Correcta = False
             Return 0
@@ -180,7 +180,7 @@ Public Module CertificarDoc
             objSignedCms.Decode(flujoEntrada)
             'Verificación de la firma
             Try
-                objSignedCms.CheckSignature(True)
+                objSignedCms.CheckSignature(False)
             Catch ex As CryptographicException
                 Return 3
             End Try
