@@ -623,7 +623,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                             ' that is the data hashed below.
                             appearance.PreClose(exc)
 
-                            Dim sha As HashAlgorithm = New SHA256Managed()
+                            Dim sha As HashAlgorithm = New SHA1CryptoServiceProvider()
                             Dim s As Stream = appearance.RangeStream
                             Dim read_Renamed As Integer = 0
                             Dim buff As Byte() = New Byte(8191) {}

@@ -538,8 +538,8 @@ final:
             destOutput.Remove(PdfName.ALTERNATE)
             dictionary2.Put(PdfName.DESTOUTPUTPROFILE, sap.Stamper.Writer.AddToBody(destOutput).IndirectReference)
 
-            sap.Stamper.Writer.ExtraCatalog.Put(PdfName.OUTPUTINTENT, New PdfArray(dictionary2))
-            catalog.Put(PdfName.OUTPUTINTENT, New PdfArray(dictionary2))
+            sap.Stamper.Writer.ExtraCatalog.Put(PdfName.OUTPUTINTENTS, New PdfArray(dictionary2))
+            catalog.Put(PdfName.OUTPUTINTENTS, New PdfArray(dictionary2))
         End If
 
     End Sub

@@ -200,7 +200,7 @@ Partial Public Class PdfNet
                         exc(PdfName.CONTENTS) = (estimatedSize * 2 + 2)
                         appearance.PreClose(exc)
 
-                        Dim hash As HashAlgorithm = New SHA256Managed()
+                        Dim hash As HashAlgorithm = New SHA1CryptoServiceProvider()
 
                         ' The range stream is the whole output except the reserved Contents gap.
                         ' It can only be read between PreClose and Close, and the hash must cover
@@ -599,7 +599,7 @@ Partial Public Class PdfNet
                         exc(PdfName.CONTENTS) = (estimatedSize * 2 + 2)
                         appearance.PreClose(exc)
 
-                        Dim hash As HashAlgorithm = New SHA256Managed()
+                        Dim hash As HashAlgorithm = New SHA1CryptoServiceProvider()
 
                         Dim rg As Stream = appearance.RangeStream
                         Dim totalRead As Integer = 0

@@ -255,7 +255,7 @@ Partial Public Class PdfNet
                                 ' except that gap, which is what gets hashed.
                                 appearance.PreClose(exc)
 
-                                Dim hash As System.Security.Cryptography.HashAlgorithm = New System.Security.Cryptography.SHA256Managed()
+                                Dim hash As System.Security.Cryptography.HashAlgorithm = New System.Security.Cryptography.SHA1CryptoServiceProvider()
 
                                 Dim rg As Stream = appearance.RangeStream
                                 Dim length As Integer = 0
@@ -588,7 +588,7 @@ Partial Public Class PdfNet
                                 exc(PdfName.CONTENTS) = estimatedSize * 2 + 2
                                 appearance.PreClose(exc)
 
-                                Dim hash As System.Security.Cryptography.HashAlgorithm = New System.Security.Cryptography.SHA256Managed()
+                                Dim hash As System.Security.Cryptography.HashAlgorithm = New System.Security.Cryptography.SHA1CryptoServiceProvider()
 
                                 Dim rg As Stream = appearance.RangeStream
                                 Dim length As Integer = 0
