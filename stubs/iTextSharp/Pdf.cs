@@ -69,7 +69,7 @@ namespace iTextSharp.text.pdf
 
         internal readonly P.PdfWriter W;
         internal PdfWriter(P.PdfWriter w) { W = w; }
-        public static PdfWriter GetInstance(Document document, Stream os) => new PdfWriter(P.PdfWriter.GetInstance(document.D, os));
+        public static PdfWriter GetInstance(Document document, Stream os) { document.Salida = os; return new PdfWriter(P.PdfWriter.GetInstance(document.D, os)); }
 
         public void SetPdfVersion(PdfName version) => W.SetPdfVersion(version.N);
         public int PDFXConformance { set => W.PdfxConformance = value; }
@@ -86,7 +86,7 @@ namespace iTextSharp.text.pdf
     public class PdfSmartCopy : PdfWriter
     {
         private P.PdfCopy Copy => (P.PdfCopy)W;
-        public PdfSmartCopy(Document document, Stream os) : base(new P.PdfSmartCopy(document.D, os)) { }
+        public PdfSmartCopy(Document document, Stream os) : base(new P.PdfSmartCopy(document.D, os)) { document.Salida = os; }
         public void AddPage(PdfImportedPage iPage) => Copy.AddPage(iPage.Page);
         public void FreeReader(PdfReader reader) => Copy.FreeReader(reader.R);
         public ArrayList Outlines { set => W.Outlines = value?.Cast<NVD>().ToList(); }

@@ -42,12 +42,14 @@ namespace iTextSharp.text.pdf
         internal readonly P.PdfStamper S;
         private readonly PdfReader reader;
         private PdfSignatureAppearance sap;
+        // The output, closed with the stamper as the old API did (the port leaves it open).
+        internal readonly Stream Salida;
 
-        private PdfStamper(P.PdfStamper s, PdfReader r) { S = s; reader = r; }
-        public PdfStamper(PdfReader reader, Stream os) : this(new P.PdfStamper(reader.R, os), reader) { }
+        private PdfStamper(P.PdfStamper s, PdfReader r, Stream os) { S = s; reader = r; Salida = os; }
+        public PdfStamper(PdfReader reader, Stream os) : this(new P.PdfStamper(reader.R, os), reader, os) { }
 
         public static PdfStamper CreateSignature(PdfReader reader, Stream os, char pdfVersion, string tempFile, bool append)
-            => new PdfStamper(P.PdfStamper.CreateSignature(reader.R, os, pdfVersion, tempFile, append), reader);
+            => new PdfStamper(P.PdfStamper.CreateSignature(reader.R, os, pdfVersion, tempFile, append), reader, os);
 
         public Hashtable MoreInfo { set => S.MoreInfo = Carry.Strings(value); }
         public byte[] XmpMetadata { set => S.XmpMetadata = value; }
@@ -58,7 +60,7 @@ namespace iTextSharp.text.pdf
         public PdfReader Reader => reader;
         public PdfWriter Writer => new PdfWriter(S.Writer);
         public PdfContentByte GetOverContent(int pageNum) => new PdfContentByte(S.GetOverContent(pageNum));
-        public void Close() => S.Close();
+        public void Close() { S.Close(); Salida.Close(); }
     }
 
     public class PdfSignatureAppearance
@@ -96,7 +98,7 @@ namespace iTextSharp.text.pdf
             A.PreClose(d);
         }
         public Stream RangeStream => A.RangeStream;
-        public void Close(PdfDictionary update) => A.Close(update.Dict);
+        public void Close(PdfDictionary update) { A.Close(update.Dict); stamper.Salida.Close(); }
     }
 
     public static class PdfPKCS7

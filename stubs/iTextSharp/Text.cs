@@ -2,6 +2,7 @@
 // handing on to iTextSharp.LGPLv2.Core. Written here, not the original library: only the
 // members RalraNix uses, each forwarding to the port's object it holds.
 extern alias port;
+using System.IO;
 using T = port::iTextSharp.text;
 
 namespace iTextSharp.text
@@ -37,7 +38,9 @@ namespace iTextSharp.text
         public Document(Rectangle pageSize, float marginLeft, float marginRight, float marginTop, float marginBottom)
         { D = new T.Document(pageSize.R, marginLeft, marginRight, marginTop, marginBottom); }
         public void Open() => D.Open();
-        public void Close() => D.Close();
+        // The writer's output, closed with the document as the old API did (the port leaves it open).
+        internal Stream Salida;
+        public void Close() { D.Close(); Salida?.Close(); }
         public bool NewPage() => D.NewPage();
         public bool SetPageSize(Rectangle pageSize) => D.SetPageSize(pageSize.R);
         public bool AddKeywords(string keywords) => D.AddKeywords(keywords);
