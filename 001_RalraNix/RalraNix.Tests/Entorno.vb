@@ -50,6 +50,17 @@ Public Module Entorno
         End Using
     End Sub
 
+    ''' <summary>Presses the certificate selection dialog's Aceptar or Cancelar from inside its modal loop.</summary>
+    Public Sub Responder(ByVal aceptar As Boolean)
+        Dim reloj As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler reloj.Tick, Sub()
+                                   reloj.Stop()
+                                   Dim dialogo As Windows.Forms.Form = Windows.Forms.Application.OpenForms(0)
+                                   If aceptar Then dialogo.AcceptButton.PerformClick() Else dialogo.CancelButton.PerformClick()
+                               End Sub
+        reloj.Start()
+    End Sub
+
     ''' <summary>A one-page PDF with a line of text and, if given, XMP metadata.</summary>
     Public Function CrearPdf(ByVal nombre As String, Optional ByVal xmp As String = Nothing) As String
         Dim ruta As String = Path.Combine(Carpeta, nombre)

@@ -96,7 +96,7 @@ Public Class PdfNetTests
     End Sub
 
     <Fact>
-    Public Sub SeleccionarCertificado_Da1ConElAlmacenVacioY500AlMostrarLaLista()
+    Public Sub SeleccionarCertificado_Da1ConElAlmacenVacioYElCertificadoElegido()
         ' Mono's X509Store() opens the store "MY" of the tests' own XDG_CONFIG_HOME.
         Dim pdf As New PdfNet(), elegido As X509Certificate2 = Nothing
         Assert.Equal(1, pdf.SeleccionarCertificado(elegido))
@@ -104,10 +104,14 @@ Public Class PdfNetTests
             store.Open(OpenFlags.ReadWrite)
             store.Add(New X509Certificate2(Certificado().RawData))
         End Using
-        ' Mono's X509Certificate2UI.SelectFromCollection is not implemented.
+        Responder(True)
+        Assert.Equal(0, pdf.SeleccionarCertificado(elegido))
+        Assert.Equal(Certificado().Thumbprint, elegido.Thumbprint)
+        ' Cancelar gives an empty collection, which has no (0).
+        Dim antes As X509Certificate2 = elegido
+        Responder(False)
         Assert.Equal(500, pdf.SeleccionarCertificado(elegido))
-        Assert.Equal("The method or operation is not implemented.", pdf.CasoError(500))
-        Assert.Null(elegido)
+        Assert.Same(antes, elegido)
     End Sub
 
     Private Function TiffDe(ByVal nombre As String, ByVal imagenes As List(Of Stream)) As String

@@ -14,6 +14,8 @@ namespace LorroRa.Tests
     {
         public readonly string Carpeta = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
         public readonly X509Certificate2 Cert;
+        /// <summary>Another self-signed certificate, neither in the store nor trusted.</summary>
+        public readonly X509Certificate2 Ajeno;
 
         public AlmacenPropio()
         {
@@ -29,6 +31,17 @@ namespace LorroRa.Tests
             Ejecutar("openssl x509 -in c.pem -outform DER -out c.cer && certmgr -add -c My c.cer && " +
                 "certmgr -importKey -c -p clave My c.pfx && cert-sync --user c.pem");
             Cert = new X509Certificate2(Path.Combine(Carpeta, "c.pfx"), "clave");
+            Ejecutar("openssl req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=Ajeno -keyout a.pem -outform DER -out a.cer");
+            Ajeno = new X509Certificate2(Path.Combine(Carpeta, "a.cer"));
+        }
+
+        /// <summary>
+        /// Mono's new X509Store() opens the store "MY", another folder than My: link them, as the
+        /// README says.
+        /// </summary>
+        public void EnlazarMY()
+        {
+            Ejecutar("rm -rf .mono/certs/MY && ln -s My .mono/certs/MY");
         }
 
         bool ClaveValida()

@@ -3,20 +3,21 @@ using System.IO;
 using System.Security.Cryptography.Pkcs;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
+using System.Windows.Forms;
 using Xunit;
 
 namespace LorroRa.Tests
 {
     public class CertificarDocTests : IClassFixture<AlmacenPropio>
     {
-        // What Mono's X509Certificate2UI.SelectFromCollection throws.
-        const string NoImplementado = "The method or operation is not implemented.";
         static readonly byte[] Datos = Encoding.UTF8.GetBytes("contenido de prueba");
         readonly CertificarDoc doc = new CertificarDoc();
+        readonly AlmacenPropio almacen;
         readonly X509Certificate2 cert;
 
         public CertificarDocTests(AlmacenPropio almacen)
         {
+            this.almacen = almacen;
             cert = almacen.Cert;
         }
 
@@ -32,55 +33,70 @@ namespace LorroRa.Tests
             return ((MemoryStream)flujo).ToArray();
         }
 
-        [Fact]
-        public void SeleccionarCertificado_Da1ConElAlmacenVacioY500AlMostrarLaLista()
+        /// <summary>Presses the selection dialog's Aceptar or Cancelar from inside its modal loop.</summary>
+        static void Responder(bool aceptar)
         {
-            // Mono's X509Store() opens the store "MY", not "My" where the fixture put the certificate.
+            var reloj = new Timer { Interval = 100 };
+            reloj.Tick += (s, e) =>
+            {
+                reloj.Stop();
+                Form dialogo = Application.OpenForms[0];
+                (aceptar ? dialogo.AcceptButton : dialogo.CancelButton).PerformClick();
+            };
+            reloj.Start();
+        }
+
+        [Fact]
+        public void SeleccionarCertificado_Da1ConElAlmacenVacioYLaSerieElegida()
+        {
             string elegido = null;
             Assert.Equal(1, doc.SeleccionarCertificado(ref elegido));
             Assert.Equal("El almacén de certificados está vacío", doc.CasoError(1));
 
-            using (var store = new X509Store("MY"))
-            {
-                store.Open(OpenFlags.ReadWrite);
-                store.Add(cert);
-            }
+            almacen.EnlazarMY();
+            Responder(true);
+            Assert.Equal(0, doc.SeleccionarCertificado(ref elegido));
+            Assert.Equal(cert.SerialNumber, elegido);
+            // Cancelar gives an empty collection, which has no [0].
+            Responder(false);
             Assert.Equal(500, doc.SeleccionarCertificado(ref elegido));
-            Assert.Equal(NoImplementado, doc.CasoError(500));
-            Assert.Null(elegido);
+            Assert.Equal(cert.SerialNumber, elegido);
         }
 
         [Fact]
-        public void ExportarCertificado_ResuelveLaRutaYDa500AlMostrarLaLista()
+        public void ExportarCertificado_EscribeElPfxConSuClaveYCancelarDa5()
         {
             string ruta = "exportado.pfx";
-            Assert.Equal(500, doc.ExportarCertificado(ref ruta));
-            Assert.Equal(NoImplementado, doc.CasoError(500));
+            Responder(true);
+            Assert.Equal(0, doc.ExportarCertificado(ref ruta));
             Assert.Equal(Path.Combine(Path.GetDirectoryName(typeof(CertificarDoc).Assembly.Location), "exportado.pfx"), ruta);
+            var exportado = new X509Certificate2(ruta);
+            File.Delete(ruta);
+            Assert.Equal(cert.Thumbprint, exportado.Thumbprint);
+            Assert.True(exportado.HasPrivateKey);
+
+            Responder(false);
+            Assert.Equal(5, doc.ExportarCertificado(ref ruta));
+            Assert.Equal("Cancelado por el usuario", doc.CasoError(5));
             Assert.False(File.Exists(ruta));
         }
 
         [Fact]
-        public void EncriptarDatos_CifraParaElCertificado()
+        public void EncriptarDatos_DesEncriptarDatosDevuelveLosDatos()
         {
-            byte[] cifrado = null;
+            byte[] cifrado = null, claro = null;
             Assert.Equal(0, doc.EncriptarDatos(cert.SerialNumber, Datos, ref cifrado));
-
-            var sobre = new EnvelopedCms();
-            sobre.Decode(cifrado);
-            sobre.Decrypt(new X509Certificate2Collection(cert));
-            Assert.Equal(Datos, sobre.ContentInfo.Content);
+            Assert.Equal(0, doc.DesEncriptarDatos(cifrado, ref claro));
+            Assert.Equal(Datos, claro);
         }
 
         [Fact]
-        public void DesEncriptarDatos_Da500PorqueMonoNoHallaElDestinatarioEnElAlmacen()
+        public void DesEncriptarDatos_ParaUnCertificadoFueraDelAlmacenDa500()
         {
-            // Mono's EnvelopedCms.Decrypt(RecipientInfo) takes the certificates of My from a store
-            // it has already closed, and closing empties that list.
-            byte[] cifrado = null, claro = null;
-            Assert.Equal(0, doc.EncriptarDatos(cert.SerialNumber, Datos, ref cifrado));
-            Assert.Equal(500, doc.DesEncriptarDatos(cifrado, ref claro));
-            Assert.Equal("The enveloped-data message does not contain the specified recipient.", doc.CasoError(500));
+            var sobre = new EnvelopedCms(new ContentInfo(Datos));
+            sobre.Encrypt(new CmsRecipient(almacen.Ajeno));
+            byte[] claro = null;
+            Assert.Equal(500, doc.DesEncriptarDatos(sobre.Encode(), ref claro));
             Assert.Null(claro);
         }
 
@@ -120,8 +136,8 @@ namespace LorroRa.Tests
             Assert.Equal(0, doc.ExtraerDatosFirmados(new MemoryStream(Bytes(firmado)), ref extraido));
             Assert.Equal(Datos, Bytes(extraido));
             Assert.Equal(0, doc.EncriptarDatos(cert.SerialNumber, new MemoryStream(Datos), ref cifrado));
-            Assert.Equal(500, doc.DesEncriptarDatos(new MemoryStream(Bytes(cifrado)), ref claro));
-            Assert.Equal(0, claro.Length);
+            Assert.Equal(0, doc.DesEncriptarDatos(new MemoryStream(Bytes(cifrado)), ref claro));
+            Assert.Equal(Datos, Bytes(claro));
         }
 
         [Fact]

@@ -161,9 +161,10 @@ namespace LorroRa
                 try
                 {
                     flujo = new FileStream(rutCertificado, FileMode.Create);
-                    // Export as Pfx is done without a password. A certificate with no exportable
-                    // private key can make this throw, and that is reported as code 4.
-                    byte[] blob = cert.Export(X509ContentType.Pfx);
+                    // Export as Pfx is done with an empty password, which still protects the file
+                    // with a MAC so that it loads back. A certificate with no exportable private
+                    // key can make this throw, and that is reported as code 4.
+                    byte[] blob = cert.Export(X509ContentType.Pfx, "");
                     flujo.Write(blob, 0, blob.Length);
                 }
                 catch (Exception Eflujo)
@@ -254,9 +255,12 @@ namespace LorroRa
                 encriptador = new EnvelopedCms();
                 encriptador.Decode(flujoEntrada);
 
-                // Only the first recipient is tried. Decryption needs that recipient's private key
-                // in a store the platform searches.
-                encriptador.Decrypt(encriptador.RecipientInfos[0]);
+                // Only the first recipient is tried. Its private key is searched for in the current
+                // user's personal store, passed as the extra store, which is closed afterwards.
+                X509Store store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
+                store.Open(OpenFlags.ReadOnly);
+                encriptador.Decrypt(encriptador.RecipientInfos[0], store.Certificates);
+                store.Close();
                 flujoSalida = encriptador.ContentInfo.Content;
 
             }

@@ -36,6 +36,14 @@ Public Class AlmacenPropio
         Loop
     End Function
 
+    ''' <summary>
+    ''' Mono's New X509Store() opens the store "MY", another folder than My: link them, as the
+    ''' README says.
+    ''' </summary>
+    Public Sub EnlazarMY()
+        Ejecutar("rm -rf .mono/certs/MY && ln -s My .mono/certs/MY")
+    End Sub
+
     Private Sub Ejecutar(ByVal ordenes As String)
         Dim inicio As New ProcessStartInfo("sh", "-c ""(" & ordenes & ") > log 2>&1""")
         inicio.WorkingDirectory = Carpeta

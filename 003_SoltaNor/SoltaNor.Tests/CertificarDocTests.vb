@@ -1,15 +1,18 @@
 Imports System.Security.Cryptography.Pkcs
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
+Imports System.Windows.Forms
 Imports Xunit
 
 Public Class CertificarDocTests
     Implements IClassFixture(Of AlmacenPropio)
 
     Private Shared ReadOnly Datos As Byte() = Encoding.UTF8.GetBytes("contenido de prueba")
+    Private ReadOnly almacen As AlmacenPropio
     Private ReadOnly cert, ajeno As X509Certificate2
 
     Public Sub New(ByVal almacen As AlmacenPropio)
+        Me.almacen = almacen
         cert = almacen.Cert
         ajeno = almacen.Ajeno
     End Sub
@@ -20,42 +23,47 @@ Public Class CertificarDocTests
         Return salida
     End Function
 
+    ''' <summary>Presses the selection dialog's Aceptar or Cancelar from inside its modal loop.</summary>
+    Private Shared Sub Responder(ByVal aceptar As Boolean)
+        Dim reloj As New Timer With {.Interval = 100}
+        AddHandler reloj.Tick, Sub()
+                                   reloj.Stop()
+                                   Dim dialogo As Form = Application.OpenForms(0)
+                                   If aceptar Then dialogo.AcceptButton.PerformClick() Else dialogo.CancelButton.PerformClick()
+                               End Sub
+        reloj.Start()
+    End Sub
+
     <Fact>
-    Public Sub SeleccionarCertificado_Da1ConElAlmacenVacioY500AlMostrarLaLista()
-        ' Mono's X509Store() opens the store "MY", not "My" where the fixture put the certificate.
+    Public Sub SeleccionarCertificado_Da1ConElAlmacenVacioYLaSerieElegida()
         Dim elegido As String = Nothing
         Assert.Equal(1, CertificarDoc.SeleccionarCertificado(elegido))
         Assert.Equal("El almacén de certificados está vacío", CertificarDoc.CasoError(1))
 
-        Using store As New X509Store("MY")
-            store.Open(OpenFlags.ReadWrite)
-            store.Add(cert)
-        End Using
-        ' Mono's X509Certificate2UI.SelectFromCollection is not implemented.
+        almacen.EnlazarMY()
+        Responder(True)
+        Assert.Equal(0, CertificarDoc.SeleccionarCertificado(elegido))
+        Assert.Equal(cert.SerialNumber, elegido)
+        ' Cancelar gives an empty collection, which has no (0).
+        Responder(False)
         Assert.Equal(500, CertificarDoc.SeleccionarCertificado(elegido))
-        Assert.Equal("The method or operation is not implemented.", CertificarDoc.CasoError(500))
-        Assert.Null(elegido)
+        Assert.Equal(cert.SerialNumber, elegido)
     End Sub
 
     <Fact>
-    Public Sub EncriptarDatos_CifraParaElCertificado()
-        Dim cifrado As Byte() = Nothing
-        Assert.Equal(0, CertificarDoc.EncriptarDatos(cert.SerialNumber, Datos, cifrado))
-
-        Dim sobre As New EnvelopedCms()
-        sobre.Decode(cifrado)
-        sobre.Decrypt(New X509Certificate2Collection(cert))
-        Assert.Equal(Datos, sobre.ContentInfo.Content)
-    End Sub
-
-    <Fact>
-    Public Sub DesEncriptarDatos_Da500PorqueMonoNoHallaElDestinatarioEnElAlmacen()
-        ' Mono's EnvelopedCms.Decrypt(RecipientInfo) takes the certificates of My from a store
-        ' it has already closed, and closing empties that list.
+    Public Sub EncriptarDatos_DesEncriptarDatosDevuelveLosDatos()
         Dim cifrado As Byte() = Nothing, claro As Byte() = Nothing
         Assert.Equal(0, CertificarDoc.EncriptarDatos(cert.SerialNumber, Datos, cifrado))
-        Assert.Equal(500, CertificarDoc.DesEncriptarDatos(cifrado, claro))
-        Assert.Equal("The enveloped-data message does not contain the specified recipient.", CertificarDoc.CasoError(500))
+        Assert.Equal(0, CertificarDoc.DesEncriptarDatos(cifrado, claro))
+        Assert.Equal(Datos, claro)
+    End Sub
+
+    <Fact>
+    Public Sub DesEncriptarDatos_ParaUnCertificadoFueraDelAlmacenDa500()
+        Dim sobre As New EnvelopedCms(New ContentInfo(Datos))
+        sobre.Encrypt(New CmsRecipient(ajeno))
+        Dim claro As Byte() = Nothing
+        Assert.Equal(500, CertificarDoc.DesEncriptarDatos(sobre.Encode(), claro))
         Assert.Null(claro)
     End Sub
 
