@@ -257,10 +257,11 @@ namespace LorroRa
 
                 // Only the first recipient is tried. Its private key is searched for in the current
                 // user's personal store, passed as the extra store, which is closed afterwards.
-                X509Store store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
-                store.Open(OpenFlags.ReadOnly);
-                encriptador.Decrypt(encriptador.RecipientInfos[0], store.Certificates);
-                store.Close();
+                using (X509Store store = new X509Store(StoreName.My, StoreLocation.CurrentUser))
+                {
+                    store.Open(OpenFlags.ReadOnly);
+                    encriptador.Decrypt(encriptador.RecipientInfos[0], store.Certificates);
+                }
                 flujoSalida = encriptador.ContentInfo.Content;
 
             }

@@ -107,10 +107,10 @@ Public Module CertificarDoc
             'Desencriptar información contenida en el flujo con la clave
             'privada del destinatario, buscada en el almacén personal del
             'usuario actual, que se cierra después
-            Dim objAlmacen As New X509Store(StoreName.My, StoreLocation.CurrentUser)
-            objAlmacen.Open(OpenFlags.ReadOnly)
-            objEnvelopedCms.Decrypt(objEnvelopedCms.RecipientInfos(0), objAlmacen.Certificates)
-            objAlmacen.Close()
+            Using objAlmacen As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+                objAlmacen.Open(OpenFlags.ReadOnly)
+                objEnvelopedCms.Decrypt(objEnvelopedCms.RecipientInfos(0), objAlmacen.Certificates)
+            End Using
 
             'Tomar la información de contenido de flujo de salida
             flujoSalida = objEnvelopedCms.ContentInfo.Content
