@@ -40,7 +40,21 @@ Public Module Entorno
         Return pfx
     End Function
 
-    Private Sub Ejecutar(ByVal ordenes As String)
+    ''' <summary>A PKCS#12 file whose key entry carries its chain, signer first and then its CA; returns the signer.</summary>
+    Public Function CadenaPfx(ByVal nombre As String) As X509Certificate2
+        Do
+            Ejecutar("openssl req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=CA -keyout ca.key -out ca.pem && " &
+                     "openssl req -newkey rsa:2048 -nodes -subj /CN=Firmante -keyout f.key -out f.csr && " &
+                     "openssl x509 -req -in f.csr -CA ca.pem -CAkey ca.key -CAcreateserial -days 2 -out f.pem && " &
+                     "openssl pkcs12 -export -legacy -in f.pem -inkey f.key -certfile ca.pem -out " & nombre & " -passout pass:" & Clave)
+            Dim cert As New X509Certificate2(Path.Combine(Carpeta, nombre), Clave, X509KeyStorageFlags.Exportable)
+            Dim p As RSAParameters = CType(cert.PrivateKey, RSA).ExportParameters(True)
+            If Array.TrueForAll({p.D, p.DP, p.DQ, p.InverseQ}, Function(parte) parte(0) <> 0) Then Return cert
+        Loop
+    End Function
+
+    ''' <summary>Runs the commands in the temp folder and returns what they print.</summary>
+    Public Function Ejecutar(ByVal ordenes As String) As String
         Dim inicio As New ProcessStartInfo("sh", "-c ""(" & ordenes & ") > log 2>&1""")
         inicio.WorkingDirectory = Carpeta
         inicio.UseShellExecute = False
@@ -48,7 +62,8 @@ Public Module Entorno
             p.WaitForExit()
             If p.ExitCode <> 0 Then Throw New Exception(File.ReadAllText(Path.Combine(Carpeta, "log")))
         End Using
-    End Sub
+        Return File.ReadAllText(Path.Combine(Carpeta, "log"))
+    End Function
 
     ''' <summary>Presses the certificate selection dialog's Aceptar or Cancelar from inside its modal loop.</summary>
     Public Sub Responder(ByVal aceptar As Boolean)

@@ -23,6 +23,10 @@ Public Class HashYMetadatosTests
             Assert.Equal(par.Value, BitConverter.ToString(CalcularValoresHash.HashString_B("abc", par.Key)).Replace("-", ""))
             Assert.Equal(par.Value, BitConverter.ToString(CalcularValoresHash.HashArchivo_B(archivo, par.Key)).Replace("-", ""))
         Next
+        ' A string is hashed as its UTF-8 bytes, so accented letters are not lost.
+        Dim utf8 As Byte() = Encoding.UTF8.GetBytes("año")
+        Assert.Equal(CalcularValoresHash.HashByteArray_Str(utf8, CalcularValoresHash.Algorithm.SHA256), CalcularValoresHash.HashString_Str("año", CalcularValoresHash.Algorithm.SHA256))
+        Assert.Equal(Security.Cryptography.SHA256.Create().ComputeHash(utf8), CalcularValoresHash.HashString_B("año", CalcularValoresHash.Algorithm.SHA256))
     End Sub
 
     <Fact>
@@ -40,13 +44,11 @@ Public Class HashYMetadatosTests
     End Function
 
     <Fact>
-    Public Sub ObtenerClavesValoresSeccionIni_LeeLosParesDeSuSeccionHastaUnaLineaEnBlanco()
-        Dim ruta As String = Ini("a.ini", "[Otra]" & vbCrLf & "x=1" & vbCrLf & "[METADATOS]" & vbCrLf &
-                                 "Titulo=Informe" & vbCrLf & "Formula=a=b" & vbCrLf & vbCrLf & "Tarde=no")
-        Assert.Equal({"Titulo", "Informe", "Formula", "a=b"}, obmezaUsePDfMetadata.ObtenerClavesValoresSeccionIni(ruta, "Metadatos"))
-        ' A line with no "=" in the section has no value to read.
-        Dim mala As String = Ini("b.ini", "[Metadatos]" & vbCrLf & "sin igual")
-        Assert.Throws(Of IndexOutOfRangeException)(Function() obmezaUsePDfMetadata.ObtenerClavesValoresSeccionIni(mala, "Metadatos"))
+    Public Sub ObtenerClavesValoresSeccionIni_LeeLosParesDeSuSeccionHastaLaSiguiente()
+        ' A blank line does not end the section, and a line with no "=" is skipped.
+        Dim ruta As String = Ini("a.ini", "[Otra]" & vbCrLf & "x=1" & vbCrLf & "[METADATOS]" & vbCrLf & "Titulo=Informe" & vbCrLf &
+                                 "Formula=a=b" & vbCrLf & vbCrLf & "sin igual" & vbCrLf & "Tarde=no" & vbCrLf & "[Otra]" & vbCrLf & "y=2")
+        Assert.Equal({"Titulo", "Informe", "Formula", "a=b", "Tarde", "no"}, obmezaUsePDfMetadata.ObtenerClavesValoresSeccionIni(ruta, "Metadatos"))
     End Sub
 
     <Fact>
@@ -67,6 +69,11 @@ Public Class HashYMetadatosTests
         v = "$fechahora$"
         obmezaUsePDfMetadata.sustituirVariable(v, "")
         Assert.Equal(Now.ToString("yyyy-MM-dd"), v.Substring(0, 10))
+        ' Hour and minute have two digits, and the offset is the machine's own.
+        v = "$marcahora$"
+        obmezaUsePDfMetadata.sustituirVariable(v, "")
+        Assert.Matches("^\d{4}-\d{2}-\d{2}T\d{2}:\d{2}[+-]\d{2}:\d{2}$", v)
+        Assert.EndsWith(DateTimeOffset.Now.ToString("zzz"), v)
         v = "$desconocida$"
         obmezaUsePDfMetadata.sustituirVariable(v, "")
         Assert.Equal("$desconocida$", v)

@@ -161,6 +161,50 @@ Public Class PdfNetTests
     End Sub
 
     <Fact>
+    Public Sub ConvertirPDF_EscalaCadaEjeConSuResolucionYLeeElTextoDelFichero()
+        ' A fax page: 100 dpi across and 200 dpi down (3937 and 7874 dots per metre in the BMP header), so its
+        ' page is 144 x 144 pt.
+        Dim imagen As String = Path.Combine(Carpeta, "fax.bmp")
+        Using bmp As New System.Drawing.Bitmap(200, 400)
+            bmp.Save(imagen, System.Drawing.Imaging.ImageFormat.Bmp)
+        End Using
+        Dim bytes As Byte() = File.ReadAllBytes(imagen)
+        BitConverter.GetBytes(3937).CopyTo(bytes, 38)
+        BitConverter.GetBytes(7874).CopyTo(bytes, 42)
+        File.WriteAllBytes(imagen, bytes)
+        Dim texto As String = Path.Combine(Carpeta, "fax.txt")
+        File.WriteAllText(texto, "Recepción+fax", New Text.UTF8Encoding(False))
+        Dim destino As String = "fax.pdf"
+        Assert.Equal(0, New PdfNet().ConvertirPDF(imagen, texto, destino))
+        ' pdfimages prints the resolution at which the image is drawn: it fills the page on both axes.
+        Assert.Matches("\s100\s+200\s", Ejecutar("pdfimages -list '" & destino & "'"))
+        Assert.Contains("Recepciónfax", Ejecutar("pdftotext '" & destino & "' -"))
+    End Sub
+
+    Private Function Sha256(ByVal datos As Byte()) As String
+        Return BitConverter.ToString(Security.Cryptography.SHA256.Create().ComputeHash(datos)).Replace("-", "")
+    End Function
+
+    <Fact>
+    Public Sub ConvertirPDFAconCSV_ElValorCSVEsDelDocumentoYDelFirmante()
+        ' The CSV value is worked out before the licence check, which then refuses the conversion.
+        Dim firmante As X509Certificate2 = CadenaPfx("cadena.pfx")
+        Dim pfx As String = Path.Combine(Carpeta, "cadena.pfx")
+        Dim pdf As New PdfNet()
+        For Each nombre As String In {"uno.tif", "dos.tif"}
+            Dim tif As String = Path.Combine(Carpeta, nombre)
+            File.WriteAllText(tif, nombre)
+            Assert.False(pdf.convertirPDFAconCSVYMetadatos(tif, pfx, Clave))
+            Dim esperado As String = Sha256(Text.Encoding.ASCII.GetBytes(Sha256(File.ReadAllBytes(tif)) & firmante.Thumbprint))
+            Assert.Equal(esperado, pdf.oMetaDatos.ObtenerMetadato("Valor CSV"))
+        Next
+        ' With a wrong password there is no CSV value: nothing is converted and no earlier value stays.
+        Dim ruta As String = "csv.pdf"
+        Assert.Equal(4, pdf.convertirPDFAconCSVYMetadatos(Path.Combine(Carpeta, "uno.tif"), "t", ruta, pfx, "otra"))
+        Assert.Equal("", pdf.oMetaDatos.ObtenerMetadato("Valor CSV"))
+    End Sub
+
+    <Fact>
     Public Sub GetCopyrightMessage_NombraElProductoYFreeImage()
         Dim texto As String = New PdfNet().GetCopyrightMessage()
         Assert.Contains("CopiRight Lorvivex S.L.", texto)
@@ -175,7 +219,9 @@ Public Class PdfNetTests
         pdf.ProgLlamante = "RalraNix.Tests"
         Dim doc As String = CrearPdf("protegido.pdf"), antes As Byte() = File.ReadAllBytes(doc)
         Dim tif As String = Path.Combine(Carpeta, "protegido.tif"), ruta As String = Path.Combine(Carpeta, "salida.pdf")
-        Dim pfx As String = Path.Combine(Carpeta, "protegido.pfx"), s As Stream = New MemoryStream()
+        ' A real PKCS#12, so that the CSV overloads get their value and reach the licence check.
+        Certificado()
+        Dim pfx As String = RutaPfx, s As Stream = New MemoryStream()
         Dim codigos As Integer() = {
             pdf.ConvertirPDFA(tif, "t", ruta), pdf.ConvertirPDFA(tif, "t", "k", ruta), pdf.ConvertirPDFA({tif}, ruta),
             pdf.convertirPDFAconCSVYMetadatos(tif, "t", ruta, pfx, Clave), pdf.convertirPDFAconCSVYMetadatos(tif, "t", "k", ruta, pfx, Clave),

@@ -27,9 +27,8 @@ Public Class CalcularValoresHash
     ''' <returns>La huella digital en forma de cadena</returns>
     Public Shared Function HashString_Str(ByVal cadena As String, ByVal alg As CalcularValoresHash.Algorithm) As String
         Dim provider As HashAlgorithm = GetHashProvider(alg)
-        ' Encoding.ASCII turns every character above 127 into "?" before hashing, so strings that
-        ' differ only in accented letters hash the same.
-        Dim binaryData As Byte() = Encoding.ASCII.GetBytes(cadena)
+        ' The string is hashed as its UTF-8 bytes, which are the ASCII bytes for plain ASCII text.
+        Dim binaryData As Byte() = Encoding.UTF8.GetBytes(cadena)
         Dim rawHash As Byte() = provider.ComputeHash(binaryData)
         Dim hash As String = ArrayToString(rawHash)
         Return hash
@@ -77,7 +76,7 @@ Public Class CalcularValoresHash
     ''' <returns>La huella digital en forma de array de bytes</returns>
     Public Shared Function HashString_B(ByVal cadena As String, ByVal alg As CalcularValoresHash.Algorithm) As Byte()
         Dim provider As HashAlgorithm = GetHashProvider(alg)
-        Dim binaryData As Byte() = Encoding.ASCII.GetBytes(cadena)
+        Dim binaryData As Byte() = Encoding.UTF8.GetBytes(cadena)
         Dim rawHash As Byte() = provider.ComputeHash(binaryData)
         Return rawHash
     End Function

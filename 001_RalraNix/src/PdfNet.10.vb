@@ -151,9 +151,9 @@ Partial Public Class PdfNet
                             'Obvio que esta fornada se va caminito al garbage collector...
                             imgInMemStream = iTextSharp.text.Image.GetInstance(streamBytes)
                             ' Scales the image so one pixel spans 72 / dpi points, matching the
-                            ' page size. At 300 dpi this is 24 percent. Only the horizontal
-                            ' resolution is used, for both axes.
-                            imgInMemStream.ScalePercent(72.0F / widthDPI * 100.0F)
+                            ' page size. At 300 dpi this is 24 percent. Each axis is scaled by its
+                            ' own resolution.
+                            imgInMemStream.ScalePercent(72.0F / widthDPI * 100.0F, 72.0F / FreeImage.GetResolutionY(bmt) * 100.0F)
                             imgInMemStream.SetAbsolutePosition(0, 0)
                             ' True embeds the image inline in the page content stream instead of
                             ' as a separate image object.
@@ -189,7 +189,7 @@ Partial Public Class PdfNet
 
             End If
         Catch ex As Exception
-
+            m_UltimaExcepcion = ex.Message
         End Try
 
 
@@ -295,7 +295,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
 
                             'Obvio que esta fornada se va caminito al garbage collector...
                             imgInMemStream = iTextSharp.text.Image.GetInstance(streamBytes)
-                            imgInMemStream.ScalePercent(72.0F / widthDPI * 100.0F)
+                            imgInMemStream.ScalePercent(72.0F / widthDPI * 100.0F, 72.0F / FreeImage.GetResolutionY(bmt) * 100.0F)
                             imgInMemStream.SetAbsolutePosition(0, 0)
                             cb.AddImage(imgInMemStream, True)
 
@@ -326,7 +326,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
 
             End If
         Catch ex As Exception
-
+            m_UltimaExcepcion = ex.Message
         End Try
 
 
@@ -362,6 +362,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
         Dim fi As FIMULTIBITMAP
         Dim bmt As FIBITMAP
         Dim doc As Document
+        Dim archivoSalida As FileStream = Nothing
         Try
 
             If Path.GetExtension(rutaTiff).ToLower.Contains("tif") Then
@@ -431,7 +432,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
 
                             'Obvio que esta fornada se va caminito al garbage collector...
                             imgInMemStream = iTextSharp.text.Image.GetInstance(streamBytes)
-                            imgInMemStream.ScalePercent(72.0F / widthDPI * 100.0F)
+                            imgInMemStream.ScalePercent(72.0F / widthDPI * 100.0F, 72.0F / FreeImage.GetResolutionY(bmt) * 100.0F)
                             imgInMemStream.SetAbsolutePosition(0, 0)
                             cb.AddImage(imgInMemStream, True)
 
@@ -471,6 +472,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                     If Not String.IsNullOrEmpty(strCSV) Then
                         ' Must be added before the stamper below takes the metadata for the signed
                         ' file.
+                        oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
                         oMetaDatos.AnnadirMetaDato(C_TituloMetadatoCSV, strCSV)
                     End If
                 End If
@@ -479,7 +481,6 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                 ' Re-reads the unsigned PDF produced above. doc is already closed, so the bytes
                 ' are complete.
                 Dim reader As PdfReader = New PdfReader(ms.ToArray)
-                Dim archivoSalida As FileStream
                 archivoSalida = New FileStream(rutaPDF, FileMode.Create, FileAccess.Write)
                 ' Append mode adds the signature as an incremental update over the unsigned PDF.
                 ' Nothing for the version character keeps the version of the source.
@@ -503,7 +504,9 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                 End If
                 Dim store As Pkcs12Store
                 If bSoftware Then
-                    store = New Pkcs12Store(New FileStream(rutCertificado, FileMode.Open, FileAccess.Read), password.ToCharArray())
+                    Using fsCertificado As New FileStream(rutCertificado, FileMode.Open, FileAccess.Read)
+                        store = New Pkcs12Store(fsCertificado, password.ToCharArray())
+                    End Using
                 Else
 
                 End If
@@ -541,9 +544,9 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                         End If
 
                         If usarServicioSelladoTiempo Then
-                            Dim clabel As String = chain(i).SubjectDN.ToString
+                            Dim clabel As String = chain(0).SubjectDN.ToString
                             Dim p12 As New Pkcs12Store()
-                            Dim certificatePkcs12Entry As New X509CertificateEntry(chain(i))
+                            Dim certificatePkcs12Entry As New X509CertificateEntry(chain(0))
                             p12.SetCertificateEntry(clabel, certificatePkcs12Entry)
 
                             ' set the key entry for your private key '
@@ -555,7 +558,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                             ' holding the private key.
                             Dim certificateStream As New IO.MemoryStream()
                             p12.Save(certificateStream, password.ToCharArray(), random)
-                            Dim certificateDotNet As New X509Certificate2(certificateStream.ToArray, password, X509KeyStorageFlags.Exportable Or X509KeyStorageFlags.PersistKeySet)
+                            Dim certificateDotNet As New X509Certificate2(certificateStream.ToArray, password, X509KeyStorageFlags.Exportable)
 
                             TSASign.SignHashed(certificateDotNet, chain, appearance, Me.WebSelladoTiempo, Me.UsuarioSelladoTiempo, Me.PasswordSelladoTiempo)
                         End If
@@ -703,6 +706,12 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
             End If
         Catch ex As Exception
             m_UltimaExcepcion = ex.Message
+            ' An output opened before the failure, such as a wrong certificate password, is closed
+            ' and removed.
+            If archivoSalida IsNot Nothing Then
+                archivoSalida.Close()
+                File.Delete(rutaPDF)
+            End If
             Return 500
         End Try
 

@@ -72,6 +72,7 @@ Partial Public Class PdfNet
         Dim FIMemoryTiff As New FIMEMORY
         Dim document As Document = Nothing
         Dim writer As PdfWriter
+        Dim fs As FileStream = Nothing
 
         Try
             'Condificion añadida para cargar el stream en todos los casos
@@ -125,7 +126,7 @@ Partial Public Class PdfNet
                             End If
                         End If
                         If Not bitmap.IsNull Then
-                            ' Horizontal dpi alone scales the image on both axes.
+                            ' Each axis is scaled by its own dpi, as the page size is.
                             Dim dpiScaleContent As Integer = CType(FreeImage.GetResolutionX(bitmap), Integer)
 
                             ' Each page is re-encoded as PNG in FreeImage memory and copied into a
@@ -143,7 +144,7 @@ Partial Public Class PdfNet
 
                             Dim img As Image = Image.GetInstance(data)
                             ' Si queremos escalar la imagen.
-                            img.ScalePercent((72 / dpiScaleContent) * 100)
+                            img.ScalePercent((72 / dpiScaleContent) * 100, (72 / FreeImage.GetResolutionY(bitmap)) * 100)
 
                             ' Establecemos la posición de la imagen.
                             img.SetAbsolutePosition(0, 0)
@@ -185,13 +186,14 @@ Partial Public Class PdfNet
                     If Not String.IsNullOrEmpty(valorCSV) Then
                         ' This must happen before the stamper copies oMetaDatos, or the CSV value
                         ' is not in the signed file.
+                        oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
                         oMetaDatos.AnnadirMetaDato(C_TituloMetadatoCSV, valorCSV)
                     End If
                 End If
 
                 Dim stamper As PdfStamper
                 ' ".pdf" is appended to rutaPDF, and an existing file is overwritten.
-                Dim fs As New FileStream(rutaPDF & ".pdf", FileMode.Create, FileAccess.Write)
+                fs = New FileStream(rutaPDF & ".pdf", FileMode.Create, FileAccess.Write)
 
                 Dim reader As PdfReader
                 If String.IsNullOrEmpty(passwordEncriptacionPropietario) Then
@@ -227,8 +229,9 @@ Partial Public Class PdfNet
                 Dim esCert As Boolean = System.IO.File.Exists(rutCertificado)
                 Dim Pk12 As Pkcs12Store
                 If esCert Then
-                    Dim p12 As New FileStream(rutCertificado, FileMode.Open, FileAccess.Read)
-                    Pk12 = New Pkcs12Store(p12, password.ToCharArray())
+                    Using p12 As New FileStream(rutCertificado, FileMode.Open, FileAccess.Read)
+                        Pk12 = New Pkcs12Store(p12, password.ToCharArray())
+                    End Using
                 Else
                     'Buscamos el certificado en el cajón de "Personal" de Windows
                 End If
@@ -270,8 +273,8 @@ Partial Public Class PdfNet
 
                         If usarServicioSelladoTiempo Then
                             Dim p12OcspS2 As New Pkcs12Store()
-                            Dim EntryS2 As String = signCert(ChainLength).SubjectDN.ToString()
-                            Dim c As X509CertificateEntry = New X509CertificateEntry(signCert(ChainLength))
+                            Dim EntryS2 As String = signCert(0).SubjectDN.ToString()
+                            Dim c As X509CertificateEntry = New X509CertificateEntry(signCert(0))
                             p12OcspS2.SetCertificateEntry(EntryS2, c)
                             p12OcspS2.SetKeyEntry(EntryS2, New AsymmetricKeyEntry(AsimetricKey), New X509CertificateEntry() {c})
 
@@ -282,8 +285,7 @@ Partial Public Class PdfNet
                             ' Saves the key and certificate to an in-memory PKCS#12 and reloads it
                             ' with the same password. This turns the Bouncy Castle key into an
                             ' X509Certificate2 with a private key, which TSASign takes.
-                            ' PersistKeySet stores the key in a key container.
-                            Dim certFirmador As New X509Certificate2(stream.ToArray, password, X509KeyStorageFlags.Exportable Or X509KeyStorageFlags.PersistKeySet)
+                            Dim certFirmador As New X509Certificate2(stream.ToArray, password, X509KeyStorageFlags.Exportable)
                             TSASign.SignHashed(certFirmador, signCert, sap, WebSelladoTiempo, UsuarioSelladoTiempo, PasswordSelladoTiempo)
                         End If
                     Else
@@ -435,10 +437,19 @@ Partial Public Class PdfNet
             'Fallo al convertir TIFF.
             m_UltimaExcepcion = ex.Message
             Metodo = 500
-            Dim sw As System.IO.StreamWriter
-            sw = My.Computer.FileSystem.OpenTextFileWriter("c:\TEMP\logwebapi.txt", True)
-            sw.WriteLine(m_UltimaExcepcion)
-            sw.Close()
+            ' An output opened before the failure is closed and removed.
+            If fs IsNot Nothing Then
+                fs.Close()
+                System.IO.File.Delete(rutaPDF & ".pdf")
+            End If
+            ' The log is best effort: a machine without its folder still gets code 500.
+            Try
+                Dim sw As System.IO.StreamWriter
+                sw = My.Computer.FileSystem.OpenTextFileWriter("c:\TEMP\logwebapi.txt", True)
+                sw.WriteLine(m_UltimaExcepcion)
+                sw.Close()
+            Catch
+            End Try
         End Try
 
         ' Codes other than 500 take their message from the Excepciones table, including 0 on
@@ -596,7 +607,7 @@ Partial Public Class PdfNet
 
                             Dim img As Image = Image.GetInstance(data)
                             ' Si queremos escalar la imagen.
-                            img.ScalePercent((72 / dpiScaleContent) * 100)
+                            img.ScalePercent((72 / dpiScaleContent) * 100, (72 / FreeImage.GetResolutionY(bitmap)) * 100)
 
                             ' Establecemos la posición de la imagen.
                             img.SetAbsolutePosition(0, 0)
@@ -656,7 +667,8 @@ Partial Public Class PdfNet
             Return Nothing
         End If
 
-        Return mstream
+        ' Closing the document also closed mstream, so the caller gets a readable copy.
+        Return New MemoryStream(mstream.ToArray())
     End Function
 
 #End Region

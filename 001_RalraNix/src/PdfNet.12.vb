@@ -135,7 +135,7 @@ Partial Public Class PdfNet
                     Copy(nptr, dibdata, 0, nbytec)
                     FreeImage.CloseMemory(CType(dpi, FIMEMORY))
                     img = iTextSharp.text.Image.GetInstance(dibdata)
-                    img.ScalePercent(72.0F / iRes * 100.0F)
+                    img.ScalePercent(72.0F / iRes * 100.0F, 72.0F / FreeImage.GetResolutionY(dib) * 100.0F)
                     img.SetAbsolutePosition(0, 0)
                     cb.AddImage(img, True)
 
@@ -265,7 +265,7 @@ Partial Public Class PdfNet
                     Copy(nptr, dibdata, 0, nbytec)
                     FreeImage.CloseMemory(CType(dpi, FIMEMORY))
                     Dim img As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(dibdata)
-                    img.ScalePercent(72.0F / iRes * 100.0F)
+                    img.ScalePercent(72.0F / iRes * 100.0F, 72.0F / FreeImage.GetResolutionY(dib) * 100.0F)
                     img.SetAbsolutePosition(0, 0)
                     cb.AddImage(img, True)
 

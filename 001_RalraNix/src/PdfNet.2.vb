@@ -160,8 +160,8 @@ Partial Public Class PdfNet
                             FreeImage.CloseMemory(upsMemoryStream)
                             Dim img_pdf As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(bImg)
                             ' Scaling by 72/dpi makes the image fill the page exactly; 300 dpi
-                            ' gives 24%. Only the horizontal resolution is used, for both axes.
-                            img_pdf.ScalePercent(72 / iDpiImagen * 100)
+                            ' gives 24%. Each axis is scaled by its own resolution.
+                            img_pdf.ScalePercent(72 / iDpiImagen * 100, 72 / FreeImage.GetResolutionY(bmf) * 100)
                             img_pdf.SetAbsolutePosition(0, 0)
                             x_cb.AddImage(img_pdf, True)
 
@@ -232,6 +232,8 @@ Partial Public Class PdfNet
     
     Private Function annadirMetadatoCSV(rutaDocumento As String, rutaCertificado As String, password As String) As Boolean
         Dim valorCSV As String = String.Empty
+        ' A value from an earlier call is dropped first, so it never stands for this document.
+        oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
         ' The value is computed from the source image path, before the PDF exists.
         valorCSV = obtenerHashDocumentoYCertificado(rutaCertificado, password, rutaDocumento)
         If Not String.IsNullOrEmpty(valorCSV) Then
@@ -252,8 +254,8 @@ Partial Public Class PdfNet
     ''' Esta funcion agnade el valor CSV de manera automatica al PDF</remarks>
     <System.Runtime.InteropServices.ComVisible(True)>
     Public Function convertirPDFAconCSVYMetadatos(ByVal rutaTiff As String, rutaCertificado As String, password As String) As Boolean
-        ' The result is ignored: conversion goes ahead even if no CSV value was obtained.
-        annadirMetadatoCSV(rutaTiff, rutaCertificado, password)
+        ' Without a CSV value, for example with a wrong certificate password, nothing is converted.
+        If Not annadirMetadatoCSV(rutaTiff, rutaCertificado, password) Then Return False
         Return convertirPDFA(rutaTiff, True)
     End Function
 
@@ -277,7 +279,10 @@ Partial Public Class PdfNet
     <System.Runtime.InteropServices.ComVisible(True)>
     Public Function convertirPDFAconCSVYMetadatos(ByVal rutaTiff As String, ByVal texto As String,
                                   ByRef rutaPDF As String, rutaCertificado As String, password As String) As Integer
-        annadirMetadatoCSV(rutaTiff, rutaCertificado, password)
+        If Not annadirMetadatoCSV(rutaTiff, rutaCertificado, password) Then
+            m_UltimaExcepcion = Excepciones(4)
+            Return 4
+        End If
         Return ConvertirPDFA(rutaTiff, texto, rutaPDF, True)
     End Function
 
@@ -338,8 +343,8 @@ Partial Public Class PdfNet
                         Try
                             fsTexto.Read(bTexto, 0, bTexto.Length)
                             If bTexto.Length > 0 Then
-                                ' The file is decoded as UTF-7.
-                                sTexto = System.Text.Encoding.UTF7.GetString(bTexto)
+                                ' The file is decoded in the system default encoding.
+                                sTexto = System.Text.Encoding.Default.GetString(bTexto)
                             End If
                         Finally
                             fsTexto.Close()
@@ -502,7 +507,7 @@ Partial Public Class PdfNet
                             Dim imgPfd As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(sSrc.ToArray())
                             sSrc.Close()
 
-                            imgPfd.ScalePercent(72 / iDpiImagen * 100)
+                            imgPfd.ScalePercent(72 / iDpiImagen * 100, 72 / FreeImage.GetResolutionY(bmf) * 100)
                             imgPfd.SetAbsolutePosition(0, 0)
                             x_cb.AddImage(imgPfd, True)
                             ' Chunk n always goes with image page n. A page that fails to lock
@@ -562,7 +567,10 @@ Partial Public Class PdfNet
     <System.Runtime.InteropServices.ComVisible(True)>
     Public Function convertirPDFAconCSVYMetadatos(ByVal imagentif As String, ByVal texto As String, ByVal InTextoClave As String,
                                   ByRef rutaPDF As String, rutaCertificado As String, password As String) As Integer
-        annadirMetadatoCSV(imagentif, rutaCertificado, password)
+        If Not annadirMetadatoCSV(imagentif, rutaCertificado, password) Then
+            m_UltimaExcepcion = Excepciones(4)
+            Return 4
+        End If
         Return ConvertirPDFA(imagentif, texto, InTextoClave, rutaPDF, True)
 
     End Function

@@ -89,6 +89,7 @@ Partial Public Class PdfNet
                             Try
                                 ' Text pages go back to A4 after any image page size set earlier.
                                 doc.SetPageSize(PageSize.A4)
+                                doc.NewPage()
                                 doc.Add(New Paragraph(srt.ReadToEnd))
                                 doc.NewPage()
                             Catch exc As Exception
@@ -100,34 +101,41 @@ Partial Public Class PdfNet
                             End Try
                             ' NOTE: Incluimos las imagenes en el documento PDF
                         Case ".bmp", ".jpg", ".jpeg", ".png"
-                            Dim img As System.Drawing.Bitmap = New System.Drawing.Bitmap(directorio)
+                            Dim img As System.Drawing.Bitmap = Nothing
                             Dim mmstrm As New MemoryStream()
                             Dim image As Image
                             Try
+                                img = New System.Drawing.Bitmap(directorio)
                                 img.Save(mmstrm, ImageFormat.Png)
                                 image = iTextSharp.text.Image.GetInstance(mmstrm.ToArray())
                                 ' For example, 1240 px at 150 dpi gives 72 * 1240 / 150 = 595.2
                                 ' pt.
                                 doc.SetPageSize(New Rectangle(72 * img.Width / img.HorizontalResolution, 72 * img.Height / img.VerticalResolution))
+                                ' The current page is still empty, so NewPage gives it this size.
+                                doc.NewPage()
                                 ' At 150 dpi this is 48%, which draws one pixel per 0.48 pt.
-                                image.ScalePercent(72 / img.HorizontalResolution * 100)
+                                image.ScalePercent(72 / img.HorizontalResolution * 100, 72 / img.VerticalResolution * 100)
                                 image.SetAbsolutePosition(0, 0)
                                 cb.AddImage(image)
 
                             Catch exc As Exception
                                 valorRetorno = 2
                             Finally
-                                img.Dispose()
+                                If img IsNot Nothing Then img.Dispose()
                                 img = Nothing
                             End Try
                             doc.NewPage()
                             ' NOTE: Incluimos las imagenes en el documento PDF
                             '       Si la imagen es multipagina (TIFF), pdf incluira todas las paginas de la imagen
                         Case ".tif", ".tiff"
-                            ' If the Bitmap constructor throws here, it is outside any inner Try.
-                            ' The exception leaves the method after the Finally closes the
-                            ' document, and no status code is returned.
-                            Dim bmp = New System.Drawing.Bitmap(directorio)
+                            ' A file that cannot be decoded sets 2, and the next input is taken.
+                            Dim bmp As System.Drawing.Bitmap
+                            Try
+                                bmp = New System.Drawing.Bitmap(directorio)
+                            Catch ex As Exception
+                                valorRetorno = 2
+                                Continue For
+                            End Try
                             ' Each TIFF frame becomes one page. A frame that fails sets 2 and the
                             ' remaining frames are still processed.
                             Dim totalPage As Integer = bmp.GetFrameCount(FrameDimension.Page)
@@ -141,7 +149,8 @@ Partial Public Class PdfNet
                                     memStream.Close()
 
                                     doc.SetPageSize(New Rectangle(72 * bmp.Width / bmp.HorizontalResolution, 72 * bmp.Height / bmp.VerticalResolution))
-                                    image.ScalePercent(72 / bmp.HorizontalResolution * 100)
+                                    doc.NewPage()
+                                    image.ScalePercent(72 / bmp.HorizontalResolution * 100, 72 / bmp.VerticalResolution * 100)
                                     image.SetAbsolutePosition(0, 0)
                                     cb.AddImage(image)
                                 Catch ex As Exception
@@ -275,9 +284,9 @@ Partial Public Class PdfNet
                         ' before the memory stream is closed.
                         FreeImage.CloseMemory(imageStream)
                         iim = iTextSharp.text.Image.GetInstance(arrayBytes)
-                        ' Scaling uses the horizontal dpi for both axes. For example, at 300 dpi
-                        ' the scale is 24%, so 2480 px becomes 595.2 pt.
-                        iim.ScalePercent(72 / CSng(anchuraDpis) * 100)
+                        ' Each axis is scaled by its own dpi. For example, at 300 dpi the scale
+                        ' is 24%, so 2480 px becomes 595.2 pt.
+                        iim.ScalePercent(72 / CSng(anchuraDpis) * 100, 72 / FreeImage.GetResolutionY(bitmap) * 100)
                         iim.SetAbsolutePosition(0, 0)
                         ' Insertamos el contenido visible en el PDF
                         cb.AddImage(iim, True)
@@ -397,8 +406,8 @@ Partial Public Class PdfNet
                     Try
                         stream.Read(bytes, 0, bytes.Length)
                         If bytes.Length > 0 Then
-                            ' The bytes are decoded as UTF-7, not as the system default encoding.
-                            contenido = System.Text.Encoding.UTF7.GetString(bytes)
+                            ' The bytes are decoded in the system default encoding.
+                            contenido = System.Text.Encoding.Default.GetString(bytes)
                         End If
                     Finally
                         stream.Close()
@@ -518,7 +527,7 @@ Partial Public Class PdfNet
                         ' Creamos nuestro objeto iTextSharp.text.Image usando el MemoryStream
                         iim = iTextSharp.text.Image.GetInstance(memStreamEX.ToArray)
                         memStreamEX.Close()
-                        iim.ScalePercent(72 / CSng(anchuraDpis) * 100)
+                        iim.ScalePercent(72 / CSng(anchuraDpis) * 100, 72 / FreeImage.GetResolutionY(bitmap) * 100)
                         iim.SetAbsolutePosition(0, 0)
                         ' Insertamos el contenido visible en el PDF
                         cb.AddImage(iim, True)
@@ -555,12 +564,14 @@ Partial Public Class PdfNet
             valorRetorno = 500
         Finally
             Try
-                ' doc is never assigned when loading failed, and the empty Catch swallows the
-                ' resulting error.
-                doc.Close()
+                ' doc is never assigned when loading failed. A failure to close the PDF is
+                ' reported as 500.
+                If doc IsNot Nothing Then doc.Close()
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
-            Catch
+            Catch ex As Exception
+                m_UltimaExcepcion = ex.Message
+                valorRetorno = 500
             End Try
         End Try
         If valorRetorno <> 500 Then m_UltimaExcepcion = Excepciones(valorRetorno)

@@ -61,6 +61,7 @@ Partial Public Class PdfNet
                             Try
                                 Dim texto As String
                                 doc.SetPageSize(iTextSharp.text.PageSize.A4)
+                                doc.NewPage()
                                 ' Introducimos el texto del archivo en el pdf.
                                 texto = sr.ReadToEnd()
                                 Dim Textitext As New iTextSharp.text.Paragraph(texto)
@@ -74,22 +75,25 @@ Partial Public Class PdfNet
                             End Try
                         Case ".bmp", ".jpg", ".jpeg", ".png"
                             ' Se carga la imagen.
-                            Dim fotoBmp As Bitmap = New Bitmap(rutaArchivo)
+                            Dim fotoBmp As Bitmap = Nothing
                             Dim mStrm As New MemoryStream
                             Try
+                                fotoBmp = New Bitmap(rutaArchivo)
                                 ' Se guarda a un objeto MemoryStream.
                                 fotoBmp.Save(mStrm, System.Drawing.Imaging.ImageFormat.Png)
                                 '' Se convierte en una imagen de iTextSharp.
                                 img = iTextSharp.text.Image.GetInstance(mStrm.ToArray())
                                 ' Cambiamos el tamaño de página para que sea conforme a la imagen a añadir.
                                 doc.SetPageSize(New iTextSharp.text.Rectangle(72 * fotoBmp.Width / fotoBmp.HorizontalResolution, 72 * fotoBmp.Height / fotoBmp.VerticalResolution))
-                                img.ScalePercent(72 / fotoBmp.HorizontalResolution * 100)
+                                ' La página actual sigue vacía, así que NewPage le da este tamaño.
+                                doc.NewPage()
+                                img.ScalePercent(72 / fotoBmp.HorizontalResolution * 100, 72 / fotoBmp.VerticalResolution * 100)
                                 img.SetAbsolutePosition(0, 0)
                                 cb.AddImage(img)
                             Catch
                                 toReturn = 2
                             Finally
-                                fotoBmp.Dispose()
+                                If fotoBmp IsNot Nothing Then fotoBmp.Dispose()
                                 fotoBmp = Nothing
                             End Try
                             doc.NewPage()
@@ -97,7 +101,14 @@ Partial Public Class PdfNet
                             'La gestion de documentos TIFF de varias páginas presenta muchos problemas.
                             'La extracción de imagen a imagen desde libreria System.Drawing funciona bien para tiff de una sola página.
 
-                            Dim objBmp As Bitmap = New Bitmap(rutaArchivo)
+                            Dim objBmp As Bitmap
+                            Try
+                                objBmp = New Bitmap(rutaArchivo)
+                            Catch
+                                ' Un fichero que no se puede decodificar da 2 y se pasa al siguiente.
+                                toReturn = 2
+                                Continue For
+                            End Try
                             Dim frames As Integer = objBmp.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page)
                             Dim frame As Integer
 
@@ -116,7 +127,8 @@ Partial Public Class PdfNet
                                     byteFrame.Close()
                                     ' Cambiamos el tamaño de página para que sea conforme a la imagen a añadir.
                                     doc.SetPageSize(New iTextSharp.text.Rectangle(72 * objBmp.Width / objBmp.HorizontalResolution, 72 * objBmp.Height / objBmp.VerticalResolution))
-                                    img.ScalePercent(72 / objBmp.HorizontalResolution * 100)
+                                    doc.NewPage()
+                                    img.ScalePercent(72 / objBmp.HorizontalResolution * 100, 72 / objBmp.VerticalResolution * 100)
                                     img.SetAbsolutePosition(0, 0)
                                     cb.AddImage(img)
                                 Catch ex As Exception
@@ -296,7 +308,7 @@ Partial Public Class PdfNet
 
                             ' Se convierte en una imagen de iTextSharp.
                             imagenPdf = iTextSharp.text.Image.GetInstance(byteMem)
-                            imagenPdf.ScalePercent(72 / resolucion * 100)
+                            imagenPdf.ScalePercent(72 / resolucion * 100, 72 / FreeImage.GetResolutionY(imagenPaginaTiff) * 100)
                             imagenPdf.SetAbsolutePosition(0, 0)
                             cb.AddImage(imagenPdf, True)
 
@@ -333,6 +345,7 @@ Partial Public Class PdfNet
                 If Me.ponerMetadatoCSV Then
                     'si hay CSV lo ponemos como metadato
                     If Not String.IsNullOrEmpty(CSV) Then
+                        oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
                         oMetaDatos.AnnadirMetaDato(C_TituloMetadatoCSV, CSV)
                     End If
                 End If
@@ -356,8 +369,9 @@ Partial Public Class PdfNet
                 Dim p12 As Pkcs12Store
                 Dim sAlias As String
                 If bEsfichero Then
-                    p12 = New Pkcs12Store(New FileStream(rutCertificado, FileMode.Open,
-                                    FileAccess.Read), password.ToCharArray())
+                    Using fsCertificado As New FileStream(rutCertificado, FileMode.Open, FileAccess.Read)
+                        p12 = New Pkcs12Store(fsCertificado, password.ToCharArray())
+                    End Using
                 Else
                     'Lo procesamos en el try
                 End If
@@ -400,8 +414,8 @@ Partial Public Class PdfNet
 
                         If Me.usarServicioSelladoTiempo Then
                             Dim certificadoDigitalP12 As New Org.BouncyCastle.Pkcs.Pkcs12Store
-                            Dim alias7 As String = certs(chain.Length - 1).SubjectDN.ToString
-                            Dim entradaCertificado As New Org.BouncyCastle.Pkcs.X509CertificateEntry(certs(chain.Length - 1))
+                            Dim alias7 As String = certs(0).SubjectDN.ToString
+                            Dim entradaCertificado As New Org.BouncyCastle.Pkcs.X509CertificateEntry(certs(0))
                             certificadoDigitalP12.SetCertificateEntry(alias7, entradaCertificado)
                             certificadoDigitalP12.SetKeyEntry(alias7, New Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(pk), _
                                     New Org.BouncyCastle.Pkcs.X509CertificateEntry() {entradaCertificado})
@@ -410,7 +424,7 @@ Partial Public Class PdfNet
                             Dim flujoCertificado As New System.IO.MemoryStream
                             certificadoDigitalP12.Save(flujoCertificado, password.ToCharArray(), generadorAleatorio)
 
-                            Dim objCertificadoDigitalP12 As New X509Certificate2(flujoCertificado.ToArray(), password, X509KeyStorageFlags.Exportable Or X509KeyStorageFlags.PersistKeySet)
+                            Dim objCertificadoDigitalP12 As New X509Certificate2(flujoCertificado.ToArray(), password, X509KeyStorageFlags.Exportable)
 
                             TSASign.SignHashed(objCertificadoDigitalP12, certs, appearance, WebSelladoTiempo, UsuarioSelladoTiempo, PasswordSelladoTiempo)
                         End If

@@ -60,10 +60,12 @@ Partial Public Class PdfNet
             If ponerMetadatoCSV AndAlso
                     Not String.IsNullOrEmpty(metadataHash) Then
                 'Insertamos el hash en los metadatos con el título asignado para el valor CSV
+                oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
                 oMetaDatos.AnnadirMetaDato(C_TituloMetadatoCSV, metadataHash)
             End If
 
             Dim numError As Integer = 0
+            Dim outputStream As IO.FileStream = Nothing
 
             'Path exists?
             numError = ResolverRuta(rutaPDF)
@@ -75,7 +77,6 @@ Partial Public Class PdfNet
 
                     Dim writer As PdfWriter
                     Dim reader As PdfReader
-                    Dim outputStream As IO.FileStream
                     Dim firmador As PdfStamper
 
                     Try
@@ -117,7 +118,7 @@ Partial Public Class PdfNet
                             FreeImageAPI.FreeImage.CloseMemory(ms)
 
                             img = iTextSharp.text.Image.GetInstance(stream)
-                            img.ScalePercent(72.0F / resolucion * 100)
+                            img.ScalePercent(72.0F / resolucion * 100, 72.0F / FreeImageAPI.FreeImage.GetResolutionY(FImg) * 100)
                             img.SetAbsolutePosition(0, 0)
 
                             cb.AddImage(img, True)
@@ -143,7 +144,9 @@ Partial Public Class PdfNet
                     Dim certFisico As Boolean = System.IO.File.Exists(rutCertificado)
 
                     If certFisico Then
-                        clavePrivadaCertificadoPKCS12 = New Pkcs12Store(New System.IO.FileStream(rutCertificado, IO.FileMode.Open, IO.FileAccess.Read), password.ToCharArray())
+                        Using fsCertificado As New System.IO.FileStream(rutCertificado, IO.FileMode.Open, IO.FileAccess.Read)
+                            clavePrivadaCertificadoPKCS12 = New Pkcs12Store(fsCertificado, password.ToCharArray())
+                        End Using
                     End If
 
                     Try
@@ -184,8 +187,8 @@ Partial Public Class PdfNet
                             If usarServicioSelladoTiempo Then
                                 ' Firmamos con el PKCS12
                                 Dim kspfx As New Pkcs12Store()
-                                Dim aliaspfx As String = cadenaX509(largoCadena).SubjectDN.ToString()
-                                Dim datospfx As New X509CertificateEntry(cadenaX509(largoCadena))
+                                Dim aliaspfx As String = cadenaX509(0).SubjectDN.ToString()
+                                Dim datospfx As New X509CertificateEntry(cadenaX509(0))
                                 kspfx.SetCertificateEntry(aliaspfx, datospfx)
                                 kspfx.SetKeyEntry(aliaspfx, New AsymmetricKeyEntry(clavePrivada), New X509CertificateEntry() {datospfx})
 
@@ -195,7 +198,7 @@ Partial Public Class PdfNet
 
                                 Dim certificadoFirmaPKCS12NETFramework As New System.Security.Cryptography.X509Certificates.X509Certificate2(stPfx.ToArray(), _
                                                                                                                                              password, _
-                                                                                                                                             System.Security.Cryptography.X509Certificates.X509KeyStorageFlags.Exportable Or System.Security.Cryptography.X509Certificates.X509KeyStorageFlags.PersistKeySet)
+                                                                                                                                             System.Security.Cryptography.X509Certificates.X509KeyStorageFlags.Exportable)
 
 
                                 TSASign.SignHashed(certificadoFirmaPKCS12NETFramework, _
@@ -326,6 +329,11 @@ Partial Public Class PdfNet
             Catch ex As Exception
                 m_UltimaExcepcion = ex.Message
                 numError = 500
+                ' Una salida abierta antes del fallo se cierra y no queda a medias.
+                If outputStream IsNot Nothing Then
+                    outputStream.Close()
+                    System.IO.File.Delete(rutaPDF)
+                End If
             End Try
 
             If numError <> 500 Then m_UltimaExcepcion = Excepciones(numError)
@@ -437,10 +445,11 @@ Partial Public Class PdfNet
 
         'Hay que corregir el NumeroPaginaFirmaVisible con valor 0
         '(valor por defecto), o si dicho valor supera
-        'el número de páginas del documento
-        If NumeroPaginaFirmaVisible = 0 OrElse
-            NumeroPaginaFirmaVisible > numeroMaximoPaginasPDF Then
-            NumeroPaginaFirmaVisible = numeroMaximoPaginasPDF
+        'el número de páginas del documento; la propiedad queda como estaba para el siguiente
+        Dim paginaFirma As Integer = NumeroPaginaFirmaVisible
+        If paginaFirma = 0 OrElse
+            paginaFirma > numeroMaximoPaginasPDF Then
+            paginaFirma = numeroMaximoPaginasPDF
         End If
 
 
@@ -470,11 +479,11 @@ Partial Public Class PdfNet
         Dim fuente2 As New iTextSharp.text.Font(fuente, tam)
 
         If Not RotarRectanguloFirmaVisible Then
-            sap.SetVisibleSignature(rectanguloOriginal, NumeroPaginaFirmaVisible, Nothing)
+            sap.SetVisibleSignature(rectanguloOriginal, paginaFirma, Nothing)
         Else
             'Realizamos la rotación de la firma visible
             Dim nuevoRectangulo As Rectangle = obtenerRectanguloRotado(AnguloRotacionRectanguloFirmaVisible)
-            sap.SetVisibleSignature(nuevoRectangulo, NumeroPaginaFirmaVisible, Nothing)
+            sap.SetVisibleSignature(nuevoRectangulo, paginaFirma, Nothing)
             cb2 = sap.GetLayer(2)
 
             If AnguloRotacionRectanguloFirmaVisible <> EnumAnguloRotacion.Grados0 Then
@@ -499,7 +508,7 @@ Partial Public Class PdfNet
             numPaginas = sap.Stamper.Reader.NumberOfPages
 
             For cont As Integer = 1 To numPaginas
-                If cont <> NumeroPaginaFirmaVisible Then
+                If cont <> paginaFirma Then
                     'Se ubica la firma en la página con plantilla
                     Dim contenidoFirma As PdfContentByte
 

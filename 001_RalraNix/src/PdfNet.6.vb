@@ -58,6 +58,7 @@ Partial Public Class PdfNet
 
         If ponerMetadatoCSV Then
             If Not String.IsNullOrEmpty(CSV) Then
+                oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
                 oMetaDatos.AnnadirMetaDato(C_TituloMetadatoCSV, CSV)
             End If
 
@@ -115,7 +116,9 @@ Partial Public Class PdfNet
 
             Dim myCertChain As Org.BouncyCastle.X509.X509Certificate()
             If UsoCertificadoDisco Then
-                pk12 = New Pkcs12Store(New FileStream(rutaCertificado, FileMode.Open, FileAccess.Read), Password.ToCharArray())
+                Using fsCertificado As New FileStream(rutaCertificado, FileMode.Open, FileAccess.Read)
+                    pk12 = New Pkcs12Store(fsCertificado, Password.ToCharArray())
+                End Using
             End If
 
             appearance = stp.SignatureAppearance
@@ -163,8 +166,8 @@ Partial Public Class PdfNet
 
                 If usarServicioSelladoTiempo Then
                     Dim p As New Pkcs12Store()
-                    Dim friendlyName As String = myCertChain(muyinsito).SubjectDN.ToString()
-                    Dim certEntry As New X509CertificateEntry(myCertChain(muyinsito))
+                    Dim friendlyName As String = myCertChain(0).SubjectDN.ToString()
+                    Dim certEntry As New X509CertificateEntry(myCertChain(0))
                     p.SetCertificateEntry(friendlyName, certEntry)
                     p.SetKeyEntry(friendlyName, New AsymmetricKeyEntry(keyEntryFICHERO), New X509CertificateEntry() {certEntry})
                     Dim random As New SecureRandom()
@@ -173,8 +176,7 @@ Partial Public Class PdfNet
                     ' Pkcsstore as byte array and loaded as X509Certificate2 -> private key is accessible
                     Dim s As New MemoryStream()
                     p.Save(s, Password.ToCharArray(), random)
-                    Dim cert As New X509Certificate2(s.ToArray(), Password, X509KeyStorageFlags.Exportable _
-                        Or X509KeyStorageFlags.PersistKeySet)
+                    Dim cert As New X509Certificate2(s.ToArray(), Password, X509KeyStorageFlags.Exportable)
                     TSASign.SignHashed(cert, myCertChain, appearance, _
                        WebSelladoTiempo, UsuarioSelladoTiempo, PasswordSelladoTiempo)
                 End If
@@ -275,7 +277,10 @@ Partial Public Class PdfNet
                     If UsoCertificadoDisco = False Then
                         System.IO.File.Copy(rutaFicheroSalida, rutaPDF, True)
                     End If
-                Catch
+                Catch ex As Exception
+                    ' El original sigue sin firmar: se devuelve el error.
+                    Me.m_UltimaExcepcion = Excepciones(5) + ". " + ex.Message
+                    codError = 5
                 End Try
             Else
                 If Error_webEx Then
@@ -319,7 +324,8 @@ Partial Public Class PdfNet
                 End Try
             End Try
         End Try
-        Me.m_UltimaExcepcion = Excepciones(codError)
+        ' Los errores ya dejaron su mensaje, que puede llevar el detalle de la excepción.
+        If codError = 0 Then Me.m_UltimaExcepcion = Excepciones(codError)
         Return codError
 final:
         Return Respuesta
@@ -336,7 +342,7 @@ final:
     ''' <remarks></remarks>
     <ComVisible(True)>
     Public Function convertirPDF_A_PDFAconCSVYMetadatos(ByVal rutaPDF As String, ByVal rutaCertificado As String, password As String) As Boolean
-        annadirMetadatoCSV(rutaPDF, rutaCertificado, password)
+        If Not annadirMetadatoCSV(rutaPDF, rutaCertificado, password) Then Return False
         Return convertirPDF_A_PDFA(rutaPDF, True)
 
     End Function

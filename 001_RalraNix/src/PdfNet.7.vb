@@ -125,6 +125,7 @@ Partial Public Class PdfNet
                     If Not esPDFADocument Then
                         If ponerMetadatoCSV = True Then
                             If Not String.IsNullOrEmpty(textoCSVDocumento) Then
+                                oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
                                 oMetaDatos.AnnadirMetaDato(C_TituloMetadatoCSV, textoCSVDocumento)
                             End If
                         End If
@@ -268,7 +269,10 @@ Partial Public Class PdfNet
                 Try
                     File.Copy(rutaPDFTemp, rutaPDF, True)
                 Catch ex As Exception
-                    'No dejamos el archivo temp
+                    ' The original stays unsigned, so the call fails. The Finally still removes the
+                    ' temp file.
+                    m_UltimaExcepcion = ex.Message
+                    Return False
                 End Try
 
             Else
@@ -539,6 +543,7 @@ Partial Public Class PdfNet
                     If Not esPDFADocument Then
                         If ponerMetadatoCSV = True Then
                             If Not String.IsNullOrEmpty(textoCSVDocumento) Then
+                                oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
                                 oMetaDatos.AnnadirMetaDato(C_TituloMetadatoCSV, textoCSVDocumento)
                             End If
                         End If
@@ -658,7 +663,10 @@ Partial Public Class PdfNet
                 Try
                     File.Copy(rutaPDFTemp, rutaPDF, True)
                 Catch ex As Exception
-                    'No dejamos el archivo temp
+                    ' The original stays unsigned, so the call fails. The Finally still removes the
+                    ' temp file.
+                    m_UltimaExcepcion = ex.Message
+                    Return False
                 End Try
 
             Else

@@ -110,6 +110,7 @@ Partial Public Class PdfNet
             End Try
             If reader.AcroFields IsNot Nothing Then
                 If reader.AcroFields.GetSignatureNames() IsNot Nothing AndAlso reader.AcroFields.GetSignatureNames().Count > 0 Then
+                    reader.Close()
                     m_UltimaExcepcion = Excepciones(8)
                     Return 8
                 End If
@@ -220,8 +221,14 @@ Partial Public Class PdfNet
                     End If
                 Next
                 FreeImage.CloseMultiBitmapEx(multibitmap)
+            Else
+                m_UltimaExcepcion = "No se ha podido crear el fichero " & ArchivoTiff
+                Return 500
             End If
-
+        Else
+            ' No se han podido leer las imágenes del PDF
+            m_UltimaExcepcion = Excepciones(7)
+            Return 7
         End If
         Return 0
     End Function
@@ -247,12 +254,12 @@ Partial Public Class PdfNet
 
                         If bytes IsNot Nothing Then
                             Try
-                                Using ms As New MemoryStream(bytes)
-                                    ms.Position = 0
-                                    Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
+                                ' The stream stays open: the image reads from it for as long as it lives.
+                                Dim ms As New MemoryStream(bytes)
+                                ms.Position = 0
+                                Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
 
-                                    ColeccionImagenes.Add(img)
-                                End Using
+                                ColeccionImagenes.Add(img)
                             Catch
 
                             End Try

@@ -47,6 +47,7 @@ Partial Public Class PdfNet
         ' The metadata entry is added only when a code was actually obtained.
         If ponerMetadatoCSV Then
             If Not String.IsNullOrEmpty(CSV) Then
+                oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
                 oMetaDatos.AnnadirMetaDato(C_TituloMetadatoCSV, CSV)
             End If
         End If
@@ -129,7 +130,9 @@ Partial Public Class PdfNet
                 Dim keyStore As Pkcs12Store
 
                 If bUsuario Then
-                    keyStore = New Pkcs12Store(New FileStream(rutaCertificado, IO.FileMode.Open, IO.FileAccess.Read), Password.ToCharArray())
+                    Using fsCertificado As New FileStream(rutaCertificado, IO.FileMode.Open, IO.FileAccess.Read)
+                        keyStore = New Pkcs12Store(fsCertificado, Password.ToCharArray())
+                    End Using
                 Else
 
                 End If
@@ -183,17 +186,16 @@ Partial Public Class PdfNet
 
                         ' The BouncyCastle key is repackaged into an in-memory PKCS#12, protected
                         ' with the same password, because SignHashed is given an X509Certificate2.
-                        ' PersistKeySet keeps the imported key in the key container.
                         Dim store2 As New Pkcs12Store()
-                        Dim friendlyName As String = certChain(certChain.Length - 1).SubjectDN.ToString
-                        Dim certEntry As New X509CertificateEntry(certChain(certChain.Length - 1))
+                        Dim friendlyName As String = certChain(0).SubjectDN.ToString
+                        Dim certEntry As New X509CertificateEntry(certChain(0))
                         store2.SetCertificateEntry(friendlyName, certEntry)
                         store2.SetKeyEntry(friendlyName, New AsymmetricKeyEntry(pk), New X509CertificateEntry() {certEntry})
                         Dim sr As New Org.BouncyCastle.Security.SecureRandom
                         Dim ms As New MemoryStream()
                         store2.Save(ms, Password.ToCharArray(), sr)
 
-                        Dim certDuplicado As New X509Certificate2(ms.ToArray(), Password, X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.Exportable)
+                        Dim certDuplicado As New X509Certificate2(ms.ToArray(), Password, X509KeyStorageFlags.Exportable)
 
                         TSASign.SignHashed(certDuplicado, certChain, appearance, WebSelladoTiempo, UsuarioSelladoTiempo, PasswordSelladoTiempo)
                     End If
@@ -323,6 +325,8 @@ Partial Public Class PdfNet
                             File.Copy(rutaNuevoPDF, rutaPDF, True)
                         End If
                     Catch
+                        ' The original stays unsigned, so the call fails.
+                        iExcepcion = 5
                     End Try
                 Else
                     If bVerificadoTSA Then
@@ -397,6 +401,7 @@ Partial Public Class PdfNet
         End If
         If ponerMetadatoCSV Then
             If Not String.IsNullOrEmpty(CSV) Then '(Solo se añade el metadato CSV si existe)
+                oMetaDatos.EliminarMetaDato(C_TituloMetadatoCSV)
                 oMetaDatos.AnnadirMetaDato(C_TituloMetadatoCSV, CSV)
             End If
         End If
@@ -483,7 +488,9 @@ Partial Public Class PdfNet
                 Dim keyStore As Pkcs12Store
 
                 If bUsuario Then
-                    keyStore = New Pkcs12Store(New FileStream(rutaCertificado, IO.FileMode.Open, IO.FileAccess.Read), Password.ToCharArray())
+                    Using fsCertificado As New FileStream(rutaCertificado, IO.FileMode.Open, IO.FileAccess.Read)
+                        keyStore = New Pkcs12Store(fsCertificado, Password.ToCharArray())
+                    End Using
                 Else
 
 
@@ -529,15 +536,15 @@ Partial Public Class PdfNet
                     If usarServicioSelladoTiempo Then
 
                         Dim store2 As New Pkcs12Store()
-                        Dim friendlyName As String = certChain(certChain.Length - 1).SubjectDN.ToString
-                        Dim certEntry As New X509CertificateEntry(certChain(certChain.Length - 1))
+                        Dim friendlyName As String = certChain(0).SubjectDN.ToString
+                        Dim certEntry As New X509CertificateEntry(certChain(0))
                         store2.SetCertificateEntry(friendlyName, certEntry)
                         store2.SetKeyEntry(friendlyName, New AsymmetricKeyEntry(pk), New X509CertificateEntry() {certEntry})
                         Dim sr As New Org.BouncyCastle.Security.SecureRandom
                         Dim ms As New MemoryStream()
                         store2.Save(ms, Password.ToCharArray(), sr)
 
-                        Dim certDuplicado As New X509Certificate2(ms.ToArray(), Password, X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.Exportable)
+                        Dim certDuplicado As New X509Certificate2(ms.ToArray(), Password, X509KeyStorageFlags.Exportable)
 
                         TSASign.SignHashed(certDuplicado, certChain, appearance, WebSelladoTiempo, UsuarioSelladoTiempo, PasswordSelladoTiempo)
                     End If
@@ -643,6 +650,8 @@ Partial Public Class PdfNet
                             File.Copy(rutaNuevoPDF, rutaPDF, True)
                         End If
                     Catch ex As Exception
+                        ' The original stays unsigned, so the call fails.
+                        iExcepcion = 5
                     End Try
                 Else
                     If bVerificadoTSA Then

@@ -509,12 +509,14 @@ Partial Public Class PdfNet
             End Try
         End If
 
-        If (esFichero) Then
-            Dim bAlmacen As New System.IO.FileStream(rutaCertificado, IO.FileMode.Open, IO.FileAccess.Read)
-            ficheroPfx = New Pkcs12Store(bAlmacen, Password.ToCharArray())
-        End If
-
         Try
+            ' A wrong password makes the store constructor throw, which ends in the Catch below.
+            If (esFichero) Then
+                Using bAlmacen As New System.IO.FileStream(rutaCertificado, IO.FileMode.Open, IO.FileAccess.Read)
+                    ficheroPfx = New Pkcs12Store(bAlmacen, Password.ToCharArray())
+                End Using
+            End If
+
             If (esFichero) Then
                 ' Picks the first alias that carries a private key. The private key and chain used
                 ' below are read from that alias.
@@ -536,10 +538,10 @@ Partial Public Class PdfNet
                 Next
 
                 Dim MiPfx_Dos As New Pkcs12Store()
-                ' Only the last certificate of the chain is copied into the new store, under its
-                ' subject DN as alias. Its thumbprint is the one returned.
-                Dim can As String = chain(tamanoChain).SubjectDN.ToString()
-                Dim certCan As New X509CertificateEntry(chain(tamanoChain))
+                ' Only the signer's certificate, the first of the chain, is copied into the new
+                ' store, under its subject DN as alias. Its thumbprint is the one returned.
+                Dim can As String = chain(0).SubjectDN.ToString()
+                Dim certCan As New X509CertificateEntry(chain(0))
 
                 MiPfx_Dos.SetCertificateEntry(can, certCan)
                 MiPfx_Dos.SetKeyEntry(can, New AsymmetricKeyEntry(privKey), New X509CertificateEntry() {certCan})
@@ -551,9 +553,9 @@ Partial Public Class PdfNet
                 'Obtenemos el Hash del certificado
                 MiPfx_Dos.Save(ms, Password.ToCharArray(), random)
 
-                ' PersistKeySet keeps the private key in the key store after this object is
-                ' released, and Exportable allows it to be exported again.
-                cer4firma = New X509Certificate2(ms.ToArray(), Password, X509KeyStorageFlags.Exportable Or X509KeyStorageFlags.PersistKeySet)
+                ' Only the thumbprint is needed, so the private key is not kept in the key store;
+                ' Exportable allows it to be exported again.
+                cer4firma = New X509Certificate2(ms.ToArray(), Password, X509KeyStorageFlags.Exportable)
             End If
         Catch ex As Exception
             m_UltimaExcepcion = ex.Message
@@ -732,7 +734,9 @@ Partial Public Class PdfNet
             ' password raises an exception. A path that is not an existing file is not opened, and
             ' the function returns True.
             If (IO.File.Exists(rutCertificado)) Then
-                Dim ficheroPfx As New Pkcs12Store(New System.IO.FileStream(rutCertificado, IO.FileMode.Open, IO.FileAccess.Read), password.ToCharArray())
+                Using fsCertificado As New System.IO.FileStream(rutCertificado, IO.FileMode.Open, IO.FileAccess.Read)
+                    Dim ficheroPfx As New Pkcs12Store(fsCertificado, password.ToCharArray())
+                End Using
             End If
         Catch e As Exception
             'Contraseña incorrecta

@@ -28,7 +28,9 @@ Public Class TSASign
             signature.Location = sap.Location
         End If
         sap.CryptoDictionary = signature
-        Dim estimatedSize As Integer = 6000
+        ' Room for the CMS signature with its certificate and the time-stamp token with the
+        ' TSA's certificates.
+        Dim estimatedSize As Integer = 15000
         Dim exc As New Hashtable()
         exc(PdfName.CONTENTS) = estimatedSize * 2 + 2
         sap.PreClose(exc)

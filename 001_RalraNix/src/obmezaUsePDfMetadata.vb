@@ -25,37 +25,38 @@ Public Module obmezaUsePDfMetadata
         ' Initialize count
         Dim secCount As Boolean = False
 
-        ' Open .ini file for reading
-        Dim fIn As New StreamReader(inifile, System.Text.Encoding.Default)
+        ' Open .ini file for reading; Using closes it even if a read fails
+        Using fIn As New StreamReader(inifile, System.Text.Encoding.Default)
 
-        ' Loop through all lines of .ini file
-        Do While fIn.Peek <> -1 ' While not EOF
+            ' Loop through all lines of .ini file
+            Do While fIn.Peek <> -1 ' While not EOF
 
-            ' Get line of text
-            strRecords = fIn.ReadLine
+                ' Get line of text
+                strRecords = fIn.ReadLine
 
-            ' Checks for the section user speicified
-            If LCase(strRecords) = "[" & LCase(section) & "]" Then
-                secCount = True
+                ' Checks for the section user speicified
+                If LCase(strRecords) = "[" & LCase(section) & "]" Then
+                    secCount = True
 
-                ' Parse data from the section until the next section is encountered
-            ElseIf secCount AndAlso Trim(strRecords) <> "" AndAlso Mid(strRecords, 1, 1) <> "[" Then
+                    ' Parse data from the section until the next section is encountered
+                ElseIf secCount AndAlso Trim(strRecords) <> "" AndAlso Mid(strRecords, 1, 1) <> "[" Then
 
-                ' The limit of 2 keeps any further "=" inside the value. A line with no "=" gives
-                ' a single element, and laClave(1) then throws.
-                Dim laClave = Split(strRecords, "=", 2)
+                    ' The limit of 2 keeps any further "=" inside the value. A line with no "=",
+                    ' such as a comment, has no value and is skipped.
+                    Dim laClave = Split(strRecords, "=", 2)
 
-                strArray.Add(laClave(0))
-                strArray.Add(laClave(1))
+                    If laClave.Length = 2 Then
+                        strArray.Add(laClave(0))
+                        strArray.Add(laClave(1))
+                    End If
 
-            Else
-                ' A blank line ends the section as well as a new header, so pairs after a blank
-                ' line are not read.
-                secCount = False
-            End If
-        Loop
+                ElseIf Trim(strRecords) <> "" Then
+                    ' Only a new header ends the section; blank lines inside it are skipped.
+                    secCount = False
+                End If
+            Loop
 
-        fIn.Close()
+        End Using
 
         ' Return result
         Return strArray
@@ -65,7 +66,7 @@ Public Module obmezaUsePDfMetadata
 
     ''' <summary>
     ''' Builds "ES_" + organo + "_" + year + "_" + twelve zeros + an 18-digit timestamp. Organo is
-    ''' cut to 9 characters but never padded. "hh" is the 12-hour hour.
+    ''' cut to 9 characters but never padded. "HH" is the 24-hour hour.
     ''' </summary>
     Public Function CalcularIdentificador(ByVal organo As String) As String
         Dim identificador As String
@@ -81,7 +82,7 @@ Public Module obmezaUsePDfMetadata
 
         identificador = "ES_" & organo & "_" & Now.Year & "_"
 
-        identificador = identificador & "000000000000" & Format(Now, "yyyyMMddhhmmssffff")
+        identificador = identificador & "000000000000" & Format(Now, "yyyyMMddHHmmssffff")
 
         Return identificador
     End Function
@@ -228,9 +229,8 @@ Public Module obmezaUsePDfMetadata
                 variable = "0520A319F218D85C"
 
             Case "$marcahora$"
-                ' The "+01:00" offset is literal text, not the system time zone, and H and m are
-                ' not zero-padded.
-                variable = Format(Now, "yyyy-MM-ddTH:m+01:00")
+                ' Hour and minute have two digits, followed by the offset of the system time zone.
+                variable = Format(Now, "yyyy-MM-ddTHH:mmzzz")
 
             Case "$fechahora$"
                 variable = Format(Now, "yyyy-MM-ddTHH:mm:ss")

@@ -54,6 +54,7 @@ namespace iTextSharp.text
         public static Image GetInstance(byte[] imgb) => new Image(T.Image.GetInstance(imgb));
         public static Image GetInstance(pdf.PdfTemplate template) => new Image(T.Image.GetInstance(template.Tpl));
         public void ScalePercent(float percent) => I.ScalePercent(percent);
+        public void ScalePercent(float percentX, float percentY) => I.ScalePercent(percentX, percentY);
         public void ScaleAbsolute(float newWidth, float newHeight) => I.ScaleAbsolute(newWidth, newHeight);
         public void SetAbsolutePosition(float absoluteX, float absoluteY) => I.SetAbsolutePosition(absoluteX, absoluteY);
         public bool Interpolation { set => I.Interpolation = value; }
