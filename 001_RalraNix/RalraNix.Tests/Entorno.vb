@@ -28,26 +28,29 @@ Public Module Entorno
 
     ''' <summary>A self-signed certificate with its key, made once by openssl as legacy PKCS#12.</summary>
     Public Function Certificado() As X509Certificate2
-        ' Mono cannot use an RSA key one of whose private parts starts with a zero byte, so such a
-        ' key is made again.
-        Do While pfx Is Nothing
-            Ejecutar("openssl req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=Prueba -keyout k.pem -out c.pem && " &
-                     "openssl pkcs12 -export -legacy -in c.pem -inkey k.pem -out c.pfx -passout pass:" & Clave)
-            Dim cert As New X509Certificate2(RutaPfx, Clave, X509KeyStorageFlags.Exportable)
-            Dim p As RSAParameters = CType(cert.PrivateKey, RSA).ExportParameters(True)
-            If Array.TrueForAll({p.D, p.DP, p.DQ, p.InverseQ}, Function(parte) parte(0) <> 0) Then pfx = cert
-        Loop
+        If pfx Is Nothing Then
+            pfx = Pkcs12("openssl req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=Prueba -keyout k.pem -out c.pem && " &
+                         "openssl pkcs12 -export -legacy -in c.pem -inkey k.pem -out c.pfx -passout pass:" & Clave, RutaPfx)
+        End If
         Return pfx
     End Function
 
     ''' <summary>A PKCS#12 file whose key entry carries its chain, signer first and then its CA; returns the signer.</summary>
     Public Function CadenaPfx(ByVal nombre As String) As X509Certificate2
+        Return Pkcs12("openssl req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=CA -keyout ca.key -out ca.pem && " &
+                      "openssl req -newkey rsa:2048 -nodes -subj /CN=Firmante -keyout f.key -out f.csr && " &
+                      "openssl x509 -req -in f.csr -CA ca.pem -CAkey ca.key -CAcreateserial -days 2 -out f.pem && " &
+                      "openssl pkcs12 -export -legacy -in f.pem -inkey f.key -certfile ca.pem -out " & nombre & " -passout pass:" & Clave,
+                      Path.Combine(Carpeta, nombre))
+    End Function
+
+    ''' <summary>Runs the openssl commands that write the PKCS#12 file at ruta and loads its certificate.</summary>
+    Private Function Pkcs12(ByVal ordenes As String, ByVal ruta As String) As X509Certificate2
+        ' Mono cannot use an RSA key one of whose private parts starts with a zero byte, so such a
+        ' key is made again.
         Do
-            Ejecutar("openssl req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=CA -keyout ca.key -out ca.pem && " &
-                     "openssl req -newkey rsa:2048 -nodes -subj /CN=Firmante -keyout f.key -out f.csr && " &
-                     "openssl x509 -req -in f.csr -CA ca.pem -CAkey ca.key -CAcreateserial -days 2 -out f.pem && " &
-                     "openssl pkcs12 -export -legacy -in f.pem -inkey f.key -certfile ca.pem -out " & nombre & " -passout pass:" & Clave)
-            Dim cert As New X509Certificate2(Path.Combine(Carpeta, nombre), Clave, X509KeyStorageFlags.Exportable)
+            Ejecutar(ordenes)
+            Dim cert As New X509Certificate2(ruta, Clave, X509KeyStorageFlags.Exportable)
             Dim p As RSAParameters = CType(cert.PrivateKey, RSA).ExportParameters(True)
             If Array.TrueForAll({p.D, p.DP, p.DQ, p.InverseQ}, Function(parte) parte(0) <> 0) Then Return cert
         Loop

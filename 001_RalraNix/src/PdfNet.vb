@@ -515,9 +515,7 @@ Partial Public Class PdfNet
                 Using bAlmacen As New System.IO.FileStream(rutaCertificado, IO.FileMode.Open, IO.FileAccess.Read)
                     ficheroPfx = New Pkcs12Store(bAlmacen, Password.ToCharArray())
                 End Using
-            End If
 
-            If (esFichero) Then
                 ' Picks the first alias that carries a private key. The private key and chain used
                 ' below are read from that alias.
                 For Each [alias] In ficheroPfx.Aliases
