@@ -145,7 +145,7 @@ namespace LorroRa
                 {
                     cert = X509Certificate2UI.SelectFromCollection(store.Certificates, "Certificados", "Seleccione un certificado", X509SelectionFlag.SingleSelection)[0];
                 }
-                catch (ArgumentOutOfRangeException acce)
+                catch (ArgumentOutOfRangeException)
                 {
                     szEx = Excepciones[5];
                     return 5;
@@ -167,7 +167,7 @@ namespace LorroRa
                     byte[] blob = cert.Export(X509ContentType.Pfx, "");
                     flujo.Write(blob, 0, blob.Length);
                 }
-                catch (Exception Eflujo)
+                catch (Exception)
                 {
                     szEx = Excepciones[4];
                     return 4;
@@ -184,7 +184,7 @@ namespace LorroRa
                     // If it cannot, the result is code 4, and the file stays on disk.
                     X509Certificate2 cert2 = new X509Certificate2(rutCertificado);
                 }
-                catch (Exception excepcion)
+                catch (Exception)
                 {
                     szEx = Excepciones[4];
                     return 4;
@@ -243,7 +243,7 @@ namespace LorroRa
         public int EncriptarDatos(string numSerieCertificado, System.IO.Stream flujoEntrada, ref System.IO.Stream flujoSalida)
         {
             bool bCorreccion = false;
-            return (int)convertirFlujoABytes(flujoEntrada, ref flujoSalida, numSerieCertificado, EncriptarDatos, null, ref bCorreccion); 
+            return convertirFlujoABytes(flujoEntrada, ref flujoSalida, numSerieCertificado, EncriptarDatos, null, ref bCorreccion); 
         }
 
         public int DesEncriptarDatos(Byte[] flujoEntrada, ref Byte[] flujoSalida)
@@ -277,7 +277,7 @@ namespace LorroRa
         public int DesEncriptarDatos(System.IO.Stream flujoEntrada, ref System.IO.Stream flujoSalida)
         {
             bool bCorreccion = false;
-            return (int)convertirFlujoABytes(flujoEntrada, ref flujoSalida, null, null, DesEncriptarDatos, ref bCorreccion);
+            return convertirFlujoABytes(flujoEntrada, ref flujoSalida, null, null, DesEncriptarDatos, ref bCorreccion);
         }
 
         public int FirmarDatos(string numSerieCertificado, Byte[] flujoEntrada, ref Byte[] flujoSalida)
@@ -323,22 +323,22 @@ namespace LorroRa
         public int FirmarDatos(string numSerieCertificado, System.IO.Stream flujoEntrada, ref System.IO.Stream flujoSalida)
         {
             bool bCorreccion = false;
-            return (int)convertirFlujoABytes(flujoEntrada, ref flujoSalida, numSerieCertificado, FirmarDatos, null, ref bCorreccion);
+            return convertirFlujoABytes(flujoEntrada, ref flujoSalida, numSerieCertificado, FirmarDatos, null, ref bCorreccion);
         }
 
         public int VerificarFirma(Byte[] flujoEntrada, ref Boolean Correcta)
         {
-            SignedCms descifrador;
+            SignedCms verificador;
 
             try
             {
-                descifrador = new SignedCms();
-                descifrador.Decode(flujoEntrada);
+                verificador = new SignedCms();
+                verificador.Decode(flujoEntrada);
                 // With false, the certificate chain is also validated, so a valid signature from
                 // an untrusted or expired certificate still counts as not correct.
-                descifrador.CheckSignature(false);
+                verificador.CheckSignature(false);
             }
-            catch (System.Security.Cryptography.CryptographicException cex)
+            catch (System.Security.Cryptography.CryptographicException)
             {
                 Correcta = false;
                 return 0;
@@ -356,29 +356,29 @@ namespace LorroRa
         public int VerificarFirma(System.IO.Stream flujoEntrada, ref Boolean Correcta)
         {
             System.IO.Stream flujoSalida = null;
-            return (int)convertirFlujoABytes(flujoEntrada, ref flujoSalida, null, null, null, ref Correcta, VerificarFirma); 
+            return convertirFlujoABytes(flujoEntrada, ref flujoSalida, null, null, null, ref Correcta, VerificarFirma); 
         }
 
         public int ExtraerDatosFirmados(Byte[] flujoEntrada, ref Byte[] flujoSalida)
         {
-            SignedCms descifrador;
+            SignedCms verificador;
 
             try
             {
-                descifrador = new SignedCms();
-                descifrador.Decode(flujoEntrada);
+                verificador = new SignedCms();
+                verificador.Decode(flujoEntrada);
                 try
                 {
-                    descifrador.CheckSignature(false);
+                    verificador.CheckSignature(false);
                 }
-                catch (System.Security.Cryptography.CryptographicException cex)
+                catch (System.Security.Cryptography.CryptographicException)
                 {
                     szEx = Excepciones[3];
                     return 3;
                 }
                 // The content is returned only after the signature and chain check passes.
                 // Otherwise the result is code 3 with no output.
-                flujoSalida = descifrador.ContentInfo.Content;
+                flujoSalida = verificador.ContentInfo.Content;
 
             }
             catch (Exception ex)
@@ -393,7 +393,7 @@ namespace LorroRa
         public int ExtraerDatosFirmados(System.IO.Stream flujoEntrada, ref System.IO.Stream flujoSalida)
         {
             bool bCorreccion = false;
-            return (int)convertirFlujoABytes(flujoEntrada, ref flujoSalida, null, null, ExtraerDatosFirmados, ref bCorreccion); 
+            return convertirFlujoABytes(flujoEntrada, ref flujoSalida, null, null, ExtraerDatosFirmados, ref bCorreccion); 
         }
 
         private X509Certificate2 BuscarCertificado(string numSerie)
@@ -430,7 +430,7 @@ namespace LorroRa
 
         private delegate int _TipoConSerie(string numSerie, Byte[] Entrada, ref Byte[] Salida);
         private delegate int _TipoSinSerie(Byte[] Entrada, ref Byte[] Salida);
-        private delegate int _TipoVerifcar(Byte[] Entrada, ref Boolean Salida);
+        private delegate int _TipoVerificar(Byte[] Entrada, ref Boolean Salida);
 
         /// <summary>
         /// One shared adapter behind every Stream overload. It reads the whole input into memory,
@@ -438,7 +438,7 @@ namespace LorroRa
         /// of funcion, funcion2 or funcion3 is expected to be non-null. They are checked in that
         /// order, and if all three are null the call ends with code 500.
         /// </summary>
-        private object convertirFlujoABytes(System.IO.Stream flujoEntrada, ref System.IO.Stream flujosalida, string numSerie, _TipoConSerie funcion, _TipoSinSerie funcion2, ref Boolean bCorreccion, _TipoVerifcar funcion3 = null)
+        private int convertirFlujoABytes(System.IO.Stream flujoEntrada, ref System.IO.Stream flujosalida, string numSerie, _TipoConSerie funcion, _TipoSinSerie funcion2, ref Boolean bCorreccion, _TipoVerificar funcion3 = null)
         {
             Byte[] flujo = null;
             Byte[] salida = null;
@@ -456,7 +456,7 @@ namespace LorroRa
                     // three-byte input, tam takes the values 0, 1, 2 and the array ends with
                     // length 3.
                     if (flujo != null)
-                        tam = (tam) + 1;
+                        tam = tam + 1;
                     else
                         tam = 0;
                     Array.Resize(ref flujo, tam + 1);
