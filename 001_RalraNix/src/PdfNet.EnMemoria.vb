@@ -236,7 +236,7 @@ Partial Public Class PdfNet
                     'Buscamos el certificado en el cajón de "Personal" de Windows
                 End If
 
-                Dim alias_Renamed As String
+                Dim [alias] As String
                 Try
                     Dim sap As PdfSignatureAppearance = stamper.SignatureAppearance
 
@@ -244,14 +244,14 @@ Partial Public Class PdfNet
                         ' Uses the first alias that holds a private key entry.
                         Dim enumerator As System.Collections.IEnumerator = Pk12.Aliases.GetEnumerator()
                         While enumerator.MoveNext()
-                            alias_Renamed = CType(enumerator.Current, String)
-                            If Pk12.IsKeyEntry(alias_Renamed) Then
+                            [alias] = CType(enumerator.Current, String)
+                            If Pk12.IsKeyEntry([alias]) Then
                                 Exit While
                             End If
                         End While
 
-                        Dim AsimetricKey As Org.BouncyCastle.Crypto.AsymmetricKeyParameter = Pk12.GetKey(alias_Renamed).Key
-                        Dim chain As Org.BouncyCastle.Pkcs.X509CertificateEntry() = Pk12.GetCertificateChain(alias_Renamed)
+                        Dim AsimetricKey As Org.BouncyCastle.Crypto.AsymmetricKeyParameter = Pk12.GetKey([alias]).Key
+                        Dim chain As Org.BouncyCastle.Pkcs.X509CertificateEntry() = Pk12.GetCertificateChain([alias])
                         ' ChainLength is the last index, not the count. signCert(0) is the first
                         ' chain entry, and its CN is used as the visible signer name.
                         Dim ChainLength As Int32 = chain.Length - 1

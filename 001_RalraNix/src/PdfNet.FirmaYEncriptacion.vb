@@ -167,8 +167,8 @@ Partial Public Class PdfNet
                     If FirmaVisible Then
                         If b Then
                             prepararFirmaVisiblePDFA(reader, appearance)
-                            Dim AA As New CMetaDatos(reader.Info)
-                            Dim ValorMetaCSV As String = AA.ObtenerMetadato(C_TituloMetadatoCSV)
+                            Dim oMetadatosDocumento As New CMetaDatos(reader.Info)
+                            Dim ValorMetaCSV As String = oMetadatosDocumento.ObtenerMetadato(C_TituloMetadatoCSV)
                             ' For PDF/A, a verification code already stored in the document's
                             ' metadata replaces the one computed at the start, so the visible box
                             ' shows the stored value.
@@ -216,8 +216,8 @@ Partial Public Class PdfNet
                             If FirmaVisible Then
                                 If b Then
                                     prepararFirmaVisiblePDFA(reader, appearance)
-                                    Dim AA As New CMetaDatos(reader.Info)
-                                    Dim ValorMetaCSV As String = AA.ObtenerMetadato(C_TituloMetadatoCSV)
+                                    Dim oMetadatosDocumento As New CMetaDatos(reader.Info)
+                                    Dim ValorMetaCSV As String = oMetadatosDocumento.ObtenerMetadato(C_TituloMetadatoCSV)
                                     If ValorMetaCSV <> "" Then '(Si el valor del csv viene metido en los medatos del documento se pone el de los metadatos)
                                         CSV = ValorMetaCSV
                                     End If
@@ -422,10 +422,10 @@ Partial Public Class PdfNet
                     Dim FoundCertificates As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySerialNumber, rutaCertificado.ToUpper, False)
                     Dim enume As X509Certificate2Enumerator = store.Certificates.GetEnumerator
                     While enume.MoveNext
-                        Dim xx As X509Certificates.X509Certificate = enume.Current
-                        Dim ss = xx.GetSerialNumberString
+                        Dim certificado As X509Certificates.X509Certificate = enume.Current
+                        Dim ss = certificado.GetSerialNumberString
                         If StrComp(ss, rutaCertificado, CompareMethod.Text) = 0 Then
-                            FoundCertificates.Add(xx)
+                            FoundCertificates.Add(certificado)
                         End If
                     End While
                     If FoundCertificates.Count > 0 Then
@@ -522,8 +522,8 @@ Partial Public Class PdfNet
                     If FirmaVisible Then
                         If b Then
                             prepararFirmaVisiblePDFA(reader, appearance)
-                            Dim AA As New CMetaDatos(reader.Info)
-                            Dim ValorMetaCSV As String = AA.ObtenerMetadato(C_TituloMetadatoCSV)
+                            Dim oMetadatosDocumento As New CMetaDatos(reader.Info)
+                            Dim ValorMetaCSV As String = oMetadatosDocumento.ObtenerMetadato(C_TituloMetadatoCSV)
                             If ValorMetaCSV <> "" Then '(Si el valor del csv viene metido en los medatos del documento se pone el de los metadatos)
                                 CSV = ValorMetaCSV
                             End If
@@ -565,8 +565,8 @@ Partial Public Class PdfNet
                             If FirmaVisible Then
                                 If b Then
                                     prepararFirmaVisiblePDFA(reader, appearance)
-                                    Dim AA As New CMetaDatos(reader.Info)
-                                    Dim ValorMetaCSV As String = AA.ObtenerMetadato(C_TituloMetadatoCSV)
+                                    Dim oMetadatosDocumento As New CMetaDatos(reader.Info)
+                                    Dim ValorMetaCSV As String = oMetadatosDocumento.ObtenerMetadato(C_TituloMetadatoCSV)
                                     If ValorMetaCSV <> "" Then '(Si el valor del csv viene metido en los medatos del documento se pone el de los metadatos)
                                         CSV = ValorMetaCSV
                                     End If
@@ -719,9 +719,8 @@ Partial Public Class PdfNet
         Dim enume As X509Certificate2Enumerator = store.Certificates.GetEnumerator
 
         While enume.MoveNext
-            Dim xx As X509Certificates.X509Certificate = enume.Current
-            Dim ss = xx.GetSerialNumberString
-            CertificadosTodos.Add(xx)
+            Dim certificado As X509Certificates.X509Certificate = enume.Current
+            CertificadosTodos.Add(certificado)
         End While
 
         Return CertificadosTodos

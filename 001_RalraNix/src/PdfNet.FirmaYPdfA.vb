@@ -45,7 +45,7 @@ Partial Public Class PdfNet
         ' Creamos el Certificado
         Dim x509Certificado As System.Security.Cryptography.X509Certificates.X509Certificate2
         Dim webEx As Boolean
-        Dim SelfSigneStore As X509Store
+        Dim almacen As X509Store
         Dim pk12 As Pkcs12Store
         Dim [alias] As String
 
@@ -69,10 +69,10 @@ Partial Public Class PdfNet
             UsoCertificadoDisco = False
             ' si no existe el fichero supongo que es un certificado del almacén
             Try
-                SelfSigneStore = New X509Store()
-                SelfSigneStore.Open(OpenFlags.ReadOnly)
+                almacen = New X509Store()
+                almacen.Open(OpenFlags.ReadOnly)
 
-                Dim certificateCollection As X509Certificate2Collection = SelfSigneStore.Certificates.Find( _
+                Dim certificateCollection As X509Certificate2Collection = almacen.Certificates.Find( _
                     X509FindType.FindBySerialNumber, rutaCertificado, False)
                 If certificateCollection.Count > 0 Then
                     x509Certificado = certificateCollection(0)
@@ -86,7 +86,7 @@ Partial Public Class PdfNet
                 Respuesta = 500
                 GoTo final
             Finally
-                SelfSigneStore.Close()
+                almacen.Close()
             End Try
         End If
 
@@ -137,8 +137,8 @@ Partial Public Class PdfNet
                 Certichain = pk12.GetCertificateChain([alias])
 
 
-                Dim muyinsito As Integer = Certichain.Length - 1
-                myCertChain = New Org.BouncyCastle.X509.X509Certificate(muyinsito) {}
+                Dim largoCadena As Integer = Certichain.Length - 1
+                myCertChain = New Org.BouncyCastle.X509.X509Certificate(largoCadena) {}
                 For k As Integer = 0 To Certichain.Length - 1
                     myCertChain(k) = Certichain(k).Certificate
                 Next k
@@ -160,8 +160,8 @@ Partial Public Class PdfNet
                         End If
                     End If
 
-                    Dim estavariable As String = PdfPKCS7.GetSubjectFields(myCertChain(0)).GetField("CN")
-                    realizarRectanguloFirmaVisible(appearance, estavariable, CSV)
+                    Dim NombreFirmante As String = PdfPKCS7.GetSubjectFields(myCertChain(0)).GetField("CN")
+                    realizarRectanguloFirmaVisible(appearance, NombreFirmante, CSV)
                 End If
 
                 If usarServicioSelladoTiempo Then
@@ -210,9 +210,9 @@ Partial Public Class PdfNet
                                 End If
                             End If
 
-                            Dim estavariable As String
-                            estavariable = PdfPKCS7.GetSubjectFields(cc(0)).GetField("CN")
-                            realizarRectanguloFirmaVisible(appearance, estavariable, CSV)
+                            Dim NombreFirmante As String
+                            NombreFirmante = PdfPKCS7.GetSubjectFields(cc(0)).GetField("CN")
+                            realizarRectanguloFirmaVisible(appearance, NombreFirmante, CSV)
                         End If
 
                         If usarServicioSelladoTiempo = False Then
@@ -518,14 +518,14 @@ final:
         Return resultado
     End Function
 
-    Private Sub prepararFirmaVisiblePDFA(ByVal leyente As PdfReader, ByRef sap As PdfSignatureAppearance)
+    Private Sub prepararFirmaVisiblePDFA(ByVal reader As PdfReader, ByRef sap As PdfSignatureAppearance)
         ' Leer cliente, establecer el tipo de fuente Arial embebida en el servidor
         Dim ruta As String = Environment.GetFolderPath(SpecialFolder.System)
         Dim rutaFuentesComprobar As String = Path.Combine(ruta, "..\Fonts\arial.ttf")
         Dim sysFont As BaseFont = BaseFont.CreateFont(rutaFuentesComprobar, BaseFont.CP1252, BaseFont.EMBEDDED)
         sap.Layer2Font = New iTextSharp.text.Font(sysFont)
 
-        Dim catalog As PdfDictionary = leyente.Catalog
+        Dim catalog As PdfDictionary = reader.Catalog
         Dim stRoot As PdfObject = catalog.[Get](PdfName.STRUCTTREEROOT)
         Dim markInfo As PdfDictionary = catalog.GetAsDict(PdfName.MARKINFO)
         Dim lang As PdfString = catalog.GetAsString(PdfName.LANG)

@@ -517,7 +517,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                     If bSoftware Then
                         ' Uses the first alias that holds a private key entry.
                         For Each x As String In store.Aliases
-                            alias1 = DirectCast(x, String)
+                            alias1 = x
                             If store.IsKeyEntry(alias1) Then
                                 Exit For
                             End If
@@ -585,18 +585,18 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                         End Try
 
                         Dim cs As New X509CertificateParser
-                        Dim _1ch(0) As Org.BouncyCastle.X509.X509Certificate
+                        Dim chain(0) As Org.BouncyCastle.X509.X509Certificate
                         ' Only the found certificate is converted for iText. Its issuers are not
                         ' added.
-                        _1ch(0) = cs.ReadCertificate(x509Cert.RawData)
+                        chain(0) = cs.ReadCertificate(x509Cert.RawData)
                         ' No private key is given, so the signature is computed outside iText
                         ' below and inserted when the appearance is closed.
-                        appearance.SetCrypto(Nothing, _1ch, Nothing, PdfSignatureAppearance.WINCER_SIGNED)
+                        appearance.SetCrypto(Nothing, chain, Nothing, PdfSignatureAppearance.WINCER_SIGNED)
                         appearance.Reason = m_RazondeFirma 'Motivo
                         appearance.Location = m_Localizacion 'ESTABLEZCA AQUÍ EL LUGAR DE FIRMA
                         If FirmaVisible And FirmaVisible = True Then '/////AQUI COLOCAMOS EL RECTANGULO DE FIRMA VISIBLE
 
-                            Dim SubName As String = PdfPKCS7.GetSubjectFields(_1ch(0)).GetField("CN")
+                            Dim SubName As String = PdfPKCS7.GetSubjectFields(chain(0)).GetField("CN")
                             realizarRectanguloFirmaVisible(appearance, SubName, strCSV)
                         End If
 
@@ -606,7 +606,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                             ' to sign with on this path.
                             Dim dic As PdfSignature = New PdfSignature(PdfName.ADOBE_PPKMS, PdfName.ADBE_PKCS7_SHA1)
                             dic.Date = New PdfDate(appearance.SignDate)
-                            dic.Name = PdfPKCS7.GetSubjectFields(_1ch(0)).GetField("CN")
+                            dic.Name = PdfPKCS7.GetSubjectFields(chain(0)).GetField("CN")
                             If appearance.Reason <> Nothing Then
                                 dic.Reason = appearance.Reason
                             End If
@@ -628,13 +628,13 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
 
                             Dim sha As HashAlgorithm = New SHA1CryptoServiceProvider()
                             Dim s As Stream = appearance.RangeStream
-                            Dim read_Renamed As Integer = 0
+                            Dim leidos As Integer = 0
                             Dim buff As Byte() = New Byte(8191) {}
                             ' Hashes the range stream in 8 KB blocks.
-                            read_Renamed = s.Read(buff, 0, 8192)
-                            Do While read_Renamed > 0
-                                sha.TransformBlock(buff, 0, read_Renamed, buff, 0)
-                                read_Renamed = s.Read(buff, 0, 8192)
+                            leidos = s.Read(buff, 0, 8192)
+                            Do While leidos > 0
+                                sha.TransformBlock(buff, 0, leidos, buff, 0)
+                                leidos = s.Read(buff, 0, 8192)
                             Loop
                             ' An empty final block completes the hash. sha.Hash is only valid
                             ' after this call.
@@ -657,7 +657,7 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
                             appearance.Close(dic2)
 
                         Else
-                            TSASign.SignHashed(x509Cert, _1ch, appearance, WebSelladoTiempo, UsuarioSelladoTiempo, PasswordSelladoTiempo)
+                            TSASign.SignHashed(x509Cert, chain, appearance, WebSelladoTiempo, UsuarioSelladoTiempo, PasswordSelladoTiempo)
                         End If
 
 
