@@ -570,7 +570,7 @@ final:
                                             .Replace("$RazonFirma$", sap.Reason) _
                                             .Replace("$LocalizacionFirma$", sap.Location)
         Else
-            sap.Layer2Text = "Firmado Digitalmente por " + name + Chr(13) + Chr(10) + "Fecha: " + DateTime.Now.ToString("yyyy.MM.dd HH:mm:ss zzz") + Chr(13) + Chr(10) + "Razón: " + sap.Reason + Chr(13) + Chr(10) + "Ubicación: " + sap.Location
+            sap.Layer2Text = "Firmado Digitalmente por " + name + vbCrLf + "Fecha: " + DateTime.Now.ToString("yyyy.MM.dd HH:mm:ss zzz") + vbCrLf + "Razón: " + sap.Reason + vbCrLf + "Ubicación: " + sap.Location
         End If
         Return sap.Layer2Text
     End Function

@@ -61,7 +61,7 @@ Partial Public Class PdfNet
                                                                                        FileMode.Create, FileAccess.Write))
                     ' This must be set before doc.Open(), because the writer rejects a conformance
                     ' change once the document is open.
-                    writer.PDFXConformance = 4
+                    writer.PDFXConformance = PdfWriter.PDFA1B
 
                     '1. Primero le digo de cuantas paginas se compone la imagen.
                     Dim countOption As Integer = 1
@@ -333,7 +333,7 @@ Partial Public Class PdfNet
                     Dim writer As PdfWriter
                     writer = PdfWriter.GetInstance(doc, New FileStream(rutaPDF, FileMode.Create, FileAccess.Write))
 
-                    writer.PDFXConformance = 4
+                    writer.PDFXConformance = PdfWriter.PDFA1B
 
                     ' texto is read as a file only when it ends in lower-case ".txt" and the file
                     ' exists. Anything else is taken as the text itself.
@@ -449,7 +449,7 @@ Partial Public Class PdfNet
                     ' PDF/A needs every font embedded, hence the True. The font is read from the
                     ' Fonts folder beside the system folder.
                     Dim bfArial As BaseFont = BaseFont.CreateFont(sRutaFuente, "Cp1252", True)
-                    Dim f As iTextSharp.text.Font = New iTextSharp.text.Font(bfArial, 8, 0)
+                    Dim f As iTextSharp.text.Font = New iTextSharp.text.Font(bfArial, 8, Font.NORMAL)
 
                     ' Images go on DirectContent, which is painted above the paragraphs added
                     ' through doc.Add. Each page image therefore covers its text, and the text
