@@ -480,7 +480,7 @@ Partial Public Class PdfNet
                             Dim estimatedSize As Integer = 4000
                             Dim exc As Hashtable = New Hashtable
 
-                            exc.Item(PdfName.CONTENTS) = CInt(estimatedSize * 2 + 2)
+                            exc.Item(PdfName.CONTENTS) = estimatedSize * 2 + 2
                             appearance.PreClose(exc)
 
                             Dim sha1 As System.Security.Cryptography.HashAlgorithm = New System.Security.Cryptography.SHA1CryptoServiceProvider()

@@ -250,7 +250,7 @@ Partial Public Class PdfNet
                     If Not bitmap.IsNull Then
                         Dim imageStream As FIMEMORY
                         Dim arrayBytes() As Byte
-                        Dim anchuraDpis As Integer = CInt(FreeImage.GetResolutionX(bitmap))
+                        Dim anchuraDpis As Integer = FreeImage.GetResolutionX(bitmap)
                         ' Guardamos la imagen en memoria en el formato de origen
                         imageStream = FreeImage.OpenMemory(IntPtr.Zero, 0)
                         If Path.GetExtension(rutaTiff).ToLower().Contains("tif") Then

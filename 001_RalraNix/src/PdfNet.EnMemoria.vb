@@ -95,7 +95,7 @@ Partial Public Class PdfNet
                     ' Page size in points is 72 * pixels / dpi. For example, 2480 px wide at 300
                     ' dpi gives 595.2 pt. This is the size of page 0; later pages set their own
                     ' size inside the loop.
-                    pagRect = New Rectangle(CType(72 * FreeImage.GetWidth(bitmap) / FreeImage.GetResolutionX(bitmap), Single), CType(72 * FreeImage.GetHeight(bitmap) / FreeImage.GetResolutionY(bitmap), Single))
+                    pagRect = New Rectangle(72 * FreeImage.GetWidth(bitmap) / FreeImage.GetResolutionX(bitmap), 72 * FreeImage.GetHeight(bitmap) / FreeImage.GetResolutionY(bitmap))
                     document = New Document(pagRect)
                     writer = PdfWriter.GetInstance(document, mstream)
                     writer.SetPdfVersion(PdfWriter.PDF_VERSION_1_6)
@@ -121,26 +121,26 @@ Partial Public Class PdfNet
                         If p > 0 Then
                             bitmap = FreeImage.LockPage(multipagina, p)
                             If Not bitmap.IsNull Then
-                                document.SetPageSize(New Rectangle(CType(72 * FreeImage.GetWidth(bitmap) / FreeImage.GetResolutionX(bitmap), Single), CType(72 * FreeImage.GetHeight(bitmap) / FreeImage.GetResolutionY(bitmap), Single)))
+                                document.SetPageSize(New Rectangle(72 * FreeImage.GetWidth(bitmap) / FreeImage.GetResolutionX(bitmap), 72 * FreeImage.GetHeight(bitmap) / FreeImage.GetResolutionY(bitmap)))
                                 document.NewPage()
                             End If
                         End If
                         If Not bitmap.IsNull Then
                             ' Each axis is scaled by its own dpi, as the page size is.
-                            Dim dpiScaleContent As Integer = CType(FreeImage.GetResolutionX(bitmap), Integer)
+                            Dim dpiScaleContent As Integer = FreeImage.GetResolutionX(bitmap)
 
                             ' Each page is re-encoded as PNG in FreeImage memory and copied into a
                             ' managed array. The native memory is closed before the next page.
-                            Dim fiMemory1 As UInt32 = CType(FreeImage.OpenMemory(IntPtr.Zero, 0), UInt32)
+                            Dim fiMemory1 As UInt32 = FreeImage.OpenMemory(IntPtr.Zero, 0)
                             FreeImage.SaveToMemory(FREE_IMAGE_FORMAT.FIF_PNG, bitmap, fiMemory1, FREE_IMAGE_SAVE_FLAGS.DEFAULT)
 
                             Dim bmpptr As IntPtr = IntPtr.Zero
                             Dim bmpSize As Integer = 0
 
-                            FreeImage.AcquireMemory(CType(fiMemory1, FIMEMORY), bmpptr, bmpSize)
+                            FreeImage.AcquireMemory(fiMemory1, bmpptr, bmpSize)
                             Dim data As Byte() = New Byte(bmpSize) {}
                             Marshal.Copy(bmpptr, data, 0, bmpSize)
-                            FreeImage.CloseMemory(CType(fiMemory1, FIMEMORY))
+                            FreeImage.CloseMemory(fiMemory1)
 
                             Dim img As Image = Image.GetInstance(data)
                             ' Si queremos escalar la imagen.
@@ -506,7 +506,7 @@ Partial Public Class PdfNet
                 End If
 
                 If Not bitmap.IsNull Then
-                    pagRect = New Rectangle(CType(72 * FreeImage.GetWidth(bitmap) / FreeImage.GetResolutionX(bitmap), Single), CType(72 * FreeImage.GetHeight(bitmap) / FreeImage.GetResolutionY(bitmap), Single))
+                    pagRect = New Rectangle(72 * FreeImage.GetWidth(bitmap) / FreeImage.GetResolutionX(bitmap), 72 * FreeImage.GetHeight(bitmap) / FreeImage.GetResolutionY(bitmap))
                     document = New Document(pagRect)
                     writer = PdfWriter.GetInstance(document, mstream)
                     'Ponemos el PDF-A
@@ -565,14 +565,14 @@ Partial Public Class PdfNet
                         If p > 0 Then
                             bitmap = FreeImage.LockPage(multipagina, p)
                             If Not bitmap.IsNull Then
-                                document.SetPageSize(New Rectangle(CType(72 * FreeImage.GetWidth(bitmap) / FreeImage.GetResolutionX(bitmap), Single), CType(72 * FreeImage.GetHeight(bitmap) / FreeImage.GetResolutionY(bitmap), Single)))
+                                document.SetPageSize(New Rectangle(72 * FreeImage.GetWidth(bitmap) / FreeImage.GetResolutionX(bitmap), 72 * FreeImage.GetHeight(bitmap) / FreeImage.GetResolutionY(bitmap)))
                                 document.NewPage()
                             End If
                         End If
                         If Not bitmap.IsNull Then
-                            Dim dpiScaleContent As Int32 = CType(FreeImage.GetResolutionX(bitmap), Int32)
+                            Dim dpiScaleContent As Int32 = FreeImage.GetResolutionX(bitmap)
 
-                            Dim fiMemory1 As UInt32 = CType(FreeImage.OpenMemory(IntPtr.Zero, 0), UInt32)
+                            Dim fiMemory1 As UInt32 = FreeImage.OpenMemory(IntPtr.Zero, 0)
 
                             ' The page is re-encoded in the format its extension names. Unknown
                             ' extensions use BMP.
@@ -590,7 +590,7 @@ Partial Public Class PdfNet
                             Dim bmpptr As IntPtr = IntPtr.Zero
                             Dim bmpSize As Int32 = 0
 
-                            FreeImage.AcquireMemory(CType(fiMemory1, FIMEMORY), bmpptr, bmpSize)
+                            FreeImage.AcquireMemory(fiMemory1, bmpptr, bmpSize)
 
                             ' If the chosen encoder wrote nothing, the page is written again as
                             ' BMP into the same memory and re-acquired.
@@ -598,12 +598,12 @@ Partial Public Class PdfNet
                                 FreeImage.SaveToMemory(FREE_IMAGE_FORMAT.FIF_BMP, bitmap, fiMemory1, FREE_IMAGE_SAVE_FLAGS.DEFAULT)
                                 bmpptr = IntPtr.Zero
                                 bmpSize = 0
-                                FreeImage.AcquireMemory(CType(fiMemory1, FIMEMORY), bmpptr, bmpSize)
+                                FreeImage.AcquireMemory(fiMemory1, bmpptr, bmpSize)
                             End If
 
                             Dim data As Byte() = New Byte(bmpSize) {}
                             Marshal.Copy(bmpptr, data, 0, bmpSize)
-                            FreeImage.CloseMemory(CType(fiMemory1, FIMEMORY))
+                            FreeImage.CloseMemory(fiMemory1)
 
                             Dim img As Image = Image.GetInstance(data)
                             ' Si queremos escalar la imagen.

@@ -154,7 +154,7 @@ Partial Public Class PdfNet
 
                         If certFisico Then
                             For Each aliasEnAlmacen As String In clavePrivadaCertificadoPKCS12.Aliases
-                                aliasCertificadoFirmaPKCS12 = CStr(aliasEnAlmacen)
+                                aliasCertificadoFirmaPKCS12 = aliasEnAlmacen
                                 If clavePrivadaCertificadoPKCS12.IsKeyEntry(aliasCertificadoFirmaPKCS12) Then
                                     Exit For
                                 End If

@@ -368,7 +368,7 @@ final:
             Using file As FileStream = New FileStream(rutaPDFConvertido, FileMode.Create, FileAccess.Write, FileShare.None)
 
                 ' Se crea un documento y se establece el modo de compatibilidad PDF/A-1
-                Dim doc As Object = New Document()
+                Dim doc As New Document()
                 Dim pdfCopy As New PdfSmartCopy(doc, file)
                 pdfCopy.PDFXConformance = PdfWriter.PDFA1B
 
@@ -537,8 +537,7 @@ final:
             dictionary2.Put(PdfName.S, PdfName.GTS_PDFA1)
 
             ' Se carga el perfil ICC y creamos el flujo.
-            Dim ruta2 As String = Environment.GetFolderPath(SpecialFolder.System)
-            Dim ficheroperfil As String = ruta2 & "\spool\drivers\color\sRGB Color Space Profile.icm"
+            Dim ficheroperfil As String = ruta & "\spool\drivers\color\sRGB Color Space Profile.icm"
             Dim icc As ICC_Profile = ICC_Profile.GetInstance(ficheroperfil)
             Dim destOutput As PdfICCBased = New PdfICCBased(icc)
             destOutput.Remove(PdfName.ALTERNATE)

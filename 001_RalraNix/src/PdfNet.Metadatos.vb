@@ -51,13 +51,10 @@ Partial Public Class PdfNet
         Try
 
 
-            Dim appkill As Long = -100
-            Dim appok As Integer = 0
-            appok = ResolverRuta(rutaPDF)
+            ResolverRuta(rutaPDF)
 
             Dim dib As FREEIMAGEAPI.FIBITMAP
             Dim imgRect As iTextSharp.text.Rectangle
-            Dim fmem As FIMEMORY = New FIMEMORY
             Dim ioc As Integer
 
             Dim iDoc As iTextSharp.text.Document
@@ -71,14 +68,13 @@ Partial Public Class PdfNet
 
                 stream.Position = 0
 
-                Dim media As System.IO.Stream = stream
-                dib = FreeImage.LoadFromStream(media, FreeImage.GetFileTypeFromStream(stream))
+                dib = FreeImage.LoadFromStream(stream, FreeImage.GetFileTypeFromStream(stream))
 
 
 
                 If Not dib.IsNull Then
                     Dim cb As PdfContentByte
-                    Dim dpi As UInt32
+                    Dim memoria As UInt32
                     Dim dibdata() As Byte
                     Dim nptr As IntPtr
                     Dim nbytec As Integer
@@ -125,15 +121,15 @@ Partial Public Class PdfNet
                     iDoc.SetPageSize(New iTextSharp.text.Rectangle((72 * FreeImage.GetWidth(dib)) / FreeImage.GetResolutionX(dib), (72 * FreeImage.GetHeight(dib)) / FreeImage.GetResolutionY(dib)))
                     iDoc.NewPage()
 
-                    iRes = CType(FreeImage.GetResolutionX(dib), Integer)
-                    dpi = CType(FreeImage.OpenMemory(IntPtr.Zero, 0), UInt32)
-                    FreeImage.SaveToMemory(FREE_IMAGE_FORMAT.FIF_PNG, dib, CType(dpi, FIMEMORY), 0)
+                    iRes = FreeImage.GetResolutionX(dib)
+                    memoria = FreeImage.OpenMemory(IntPtr.Zero, 0)
+                    FreeImage.SaveToMemory(FREE_IMAGE_FORMAT.FIF_PNG, dib, memoria, 0)
                     nptr = IntPtr.Zero
                     nbytec = 0
-                    FreeImage.AcquireMemory(CType(dpi, FIMEMORY), nptr, nbytec)
+                    FreeImage.AcquireMemory(memoria, nptr, nbytec)
                     ReDim dibdata(nbytec)
                     Copy(nptr, dibdata, 0, nbytec)
-                    FreeImage.CloseMemory(CType(dpi, FIMEMORY))
+                    FreeImage.CloseMemory(memoria)
                     img = iTextSharp.text.Image.GetInstance(dibdata)
                     img.ScalePercent(72.0F / iRes * 100.0F, 72.0F / FreeImage.GetResolutionY(dib) * 100.0F)
                     img.SetAbsolutePosition(0, 0)
@@ -167,9 +163,6 @@ Partial Public Class PdfNet
 
         Try
 
-            Dim appkill As Long = -100
-            Dim appok As Integer = 0
-
             Dim dib As FREEIMAGEAPI.FIBITMAP
             Dim ioc As Integer
             ioc = 1
@@ -179,8 +172,7 @@ Partial Public Class PdfNet
 
                     stream.Position = 0
 
-                    Dim media As System.IO.Stream = stream
-                    dib = FreeImage.LoadFromStream(media, FreeImage.GetFileTypeFromStream(stream))
+                    dib = FreeImage.LoadFromStream(stream, FreeImage.GetFileTypeFromStream(stream))
 
                     If Not dib.IsNull Then
                         If ioc = 1 Then
@@ -215,22 +207,18 @@ Partial Public Class PdfNet
             Return Nothing
         End If
 
-        Dim appkill As Long = -100
-
         Dim dib As FREEIMAGEAPI.FIBITMAP
 
         Dim imgRect As iTextSharp.text.Rectangle
 
         Dim iDoc As iTextSharp.text.Document
         Dim iwriter As iTextSharp.text.pdf.PdfWriter
-        Dim fmem As FIMEMORY = New FIMEMORY
 
 
         Try
             rutaTiff.Position = 0
 
-            Dim media As System.IO.Stream = rutaTiff
-            dib = FreeImage.LoadFromStream(media, FreeImage.GetFileTypeFromStream(rutaTiff))
+            dib = FreeImage.LoadFromStream(rutaTiff, FreeImage.GetFileTypeFromStream(rutaTiff))
 
             If Not dib.IsNull Then
                 Dim salida As MemoryStream = New MemoryStream
@@ -248,22 +236,22 @@ Partial Public Class PdfNet
                     iDoc.Open()
 
                     Dim cb As PdfContentByte = iwriter.DirectContent
-                    Dim dpi As UInt32
+                    Dim memoria As UInt32
                     Dim dibdata() As Byte
                     Dim nptr As IntPtr
                     Dim nbytec As Integer
                     Dim iRes As Integer
 
 
-                    iRes = CType(FreeImage.GetResolutionX(dib), Integer)
-                    dpi = CType(FreeImage.OpenMemory(IntPtr.Zero, 0), UInt32)
-                    FreeImage.SaveToMemory(FREE_IMAGE_FORMAT.FIF_PNG, dib, CType(dpi, FIMEMORY), 0)
+                    iRes = FreeImage.GetResolutionX(dib)
+                    memoria = FreeImage.OpenMemory(IntPtr.Zero, 0)
+                    FreeImage.SaveToMemory(FREE_IMAGE_FORMAT.FIF_PNG, dib, memoria, 0)
                     nptr = IntPtr.Zero
                     nbytec = 0
-                    FreeImage.AcquireMemory(CType(dpi, FIMEMORY), nptr, nbytec)
+                    FreeImage.AcquireMemory(memoria, nptr, nbytec)
                     ReDim dibdata(nbytec)
                     Copy(nptr, dibdata, 0, nbytec)
-                    FreeImage.CloseMemory(CType(dpi, FIMEMORY))
+                    FreeImage.CloseMemory(memoria)
                     Dim img As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(dibdata)
                     img.ScalePercent(72.0F / iRes * 100.0F, 72.0F / FreeImage.GetResolutionY(dib) * 100.0F)
                     img.SetAbsolutePosition(0, 0)

@@ -49,8 +49,8 @@ Partial Public Class PdfNet
 
                     ' Page size in points is pixels * 72 / dpi. Example: 2480 x 3508 px at 300 dpi
                     ' gives 595.2 x 842 pt.
-                    Dim rect As Rectangle = New Rectangle(CSng((72 * FreeImage.GetWidth(bmf)) / FreeImage.GetResolutionX(bmf)),
-                                                          CSng((72 * FreeImage.GetHeight(bmf)) / FreeImage.GetResolutionY(bmf)))
+                    Dim rect As Rectangle = New Rectangle((72 * FreeImage.GetWidth(bmf)) / FreeImage.GetResolutionX(bmf),
+                                                          (72 * FreeImage.GetHeight(bmf)) / FreeImage.GetResolutionY(bmf))
                     ' The output goes next to the source, with the same name and a .pdf extension.
                     ' FileMode.Create overwrites an existing file.
                     Dim rutaSalida As String = Path.Combine(IO.Path.GetDirectoryName(rutaTiff),
@@ -119,8 +119,8 @@ Partial Public Class PdfNet
                             ' is skipped.
                             bmf = FreeImage.LockPage(img, n)
                             If Not bmf.IsNull Then
-                                doc.SetPageSize(New Rectangle(CSng((72 * FreeImage.GetWidth(bmf)) / FreeImage.GetResolutionX(bmf)),
-                                                              CSng((72 * FreeImage.GetHeight(bmf)) / FreeImage.GetResolutionY(bmf))))
+                                doc.SetPageSize(New Rectangle((72 * FreeImage.GetWidth(bmf)) / FreeImage.GetResolutionX(bmf),
+                                                              (72 * FreeImage.GetHeight(bmf)) / FreeImage.GetResolutionY(bmf)))
                                 ' SetPageSize takes effect on the next page, so it has to come
                                 ' before NewPage().
                                 doc.NewPage()
@@ -131,7 +131,7 @@ Partial Public Class PdfNet
 
                         '3. Ahora establezco la imagen (prepara la imagen).
                         If Not bmf.IsNull Then
-                            Dim iDpiImagen As Integer = CInt(FreeImage.GetResolutionX(bmf))
+                            Dim iDpiImagen As Integer = FreeImage.GetResolutionX(bmf)
 
                             Dim upsMemoryStream As UInteger = FreeImage.OpenMemory(IntPtr.Zero, 0)
                             If Path.GetExtension(rutaTiff).ToLower.Contains("tif") Then

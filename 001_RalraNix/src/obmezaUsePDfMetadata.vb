@@ -155,7 +155,6 @@ Public Module obmezaUsePDfMetadata
         Do
             startIndex = miCadena.IndexOf(OpenDelimiter, currentIndex)
             If startIndex < 0 Then
-                currentIndex = -1
                 Return output
             End If
 
@@ -163,7 +162,6 @@ Public Module obmezaUsePDfMetadata
 
             finishIndex = miCadena.IndexOf(CloseDelimiter, startIndex)
             If finishIndex < 0 Then
-                currentIndex = -1
                 Return output
             End If
 
@@ -201,7 +199,6 @@ Public Module obmezaUsePDfMetadata
         Next
 
         Dim miVariable As String = String.Empty
-        Dim miValorCampo As String = String.Empty
         For Each unaCadena As String In listaCadenas
             miVariable = "$" & unaCadena & "$"
             sustituirVariable(miVariable, organo)
