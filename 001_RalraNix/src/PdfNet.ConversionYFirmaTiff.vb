@@ -350,10 +350,10 @@ Partial Public Class PdfNet
                     End If
                 End If
 
-                Dim Guardar As New PdfReader(pdfStream.ToArray)
+                Dim reader As New PdfReader(pdfStream.ToArray)
                 Dim FicheroEnDisco As New FileStream(rutaPDF, FileMode.Create, FileAccess.Write)
                 Dim signStamper As PdfStamper =
-                    PdfStamper.CreateSignature(Guardar, FicheroEnDisco, vbNullChar, Nothing, True)
+                    PdfStamper.CreateSignature(reader, FicheroEnDisco, vbNullChar, Nothing, True)
 
                 'Anadimos el fichero de metadatos
                 If oMetaDatos.bYaInicializado Then

@@ -60,10 +60,10 @@ Partial Public Class PdfNet
         ' -100 means the output stream was never measured. The Finally replaces it with the real
         ' file length.
         Dim longitudfichero As Long = -100
-        Dim Metodo As Int32 = 0
+        Dim codigoError As Int32 = 0
 
         'Ruta del security por si no está bien configurado por el GPO
-        Metodo = ResolverRuta(rutaPDF)
+        codigoError = ResolverRuta(rutaPDF)
 
         Dim pagRect As Rectangle
         Dim multipagina As FIMULTIBITMAP
@@ -272,15 +272,15 @@ Partial Public Class PdfNet
                         End If
 
                         If usarServicioSelladoTiempo Then
-                            Dim p12OcspS2 As New Pkcs12Store()
-                            Dim EntryS2 As String = signCert(0).SubjectDN.ToString()
+                            Dim p12Firma As New Pkcs12Store()
+                            Dim aliasFirma As String = signCert(0).SubjectDN.ToString()
                             Dim c As X509CertificateEntry = New X509CertificateEntry(signCert(0))
-                            p12OcspS2.SetCertificateEntry(EntryS2, c)
-                            p12OcspS2.SetKeyEntry(EntryS2, New AsymmetricKeyEntry(AsimetricKey), New X509CertificateEntry() {c})
+                            p12Firma.SetCertificateEntry(aliasFirma, c)
+                            p12Firma.SetKeyEntry(aliasFirma, New AsymmetricKeyEntry(AsimetricKey), New X509CertificateEntry() {c})
 
                             Dim SecureRandom = New Org.BouncyCastle.Security.SecureRandom()
                             Dim stream As New MemoryStream
-                            p12OcspS2.Save(stream, password.ToCharArray(), SecureRandom)
+                            p12Firma.Save(stream, password.ToCharArray(), SecureRandom)
 
                             ' Saves the key and certificate to an in-memory PKCS#12 and reloads it
                             ' with the same password. This turns the Bouncy Castle key into an
@@ -311,8 +311,8 @@ Partial Public Class PdfNet
                             End If
                         Catch ex As Exception
                             m_UltimaExcepcion = ex.Message
-                            Metodo = 500
-                            Return Metodo
+                            codigoError = 500
+                            Return codigoError
                         Finally
                             x509stFirma.Close()
                         End Try
@@ -409,10 +409,10 @@ Partial Public Class PdfNet
                     End If
                 Catch ex As WebException
                     'Error de servicio no disponible.
-                    Metodo = 11
+                    codigoError = 11
                 Catch ex As Exception
                     'Fallo en el ocsp.
-                    Metodo = 5
+                    codigoError = 5
                 Finally
                     If (esCert AndAlso Not usarServicioSelladoTiempo) Then
                         'Porque cuando se firmaba con el certificado del almacen en el stamper.close() nos daba una excepcion
@@ -431,12 +431,12 @@ Partial Public Class PdfNet
                 End Try
             Else
                 ' Code 3: no image could be loaded from the stream.
-                Metodo = 3
+                codigoError = 3
             End If
         Catch ex As Exception
             'Fallo al convertir TIFF.
             m_UltimaExcepcion = ex.Message
-            Metodo = 500
+            codigoError = 500
             ' An output opened before the failure is closed and removed.
             If fs IsNot Nothing Then
                 fs.Close()
@@ -454,10 +454,10 @@ Partial Public Class PdfNet
 
         ' Codes other than 500 take their message from the Excepciones table, including 0 on
         ' success. Code 500 keeps the exception text already stored.
-        If Metodo <> 500 Then
-            m_UltimaExcepcion = Excepciones(Metodo)
+        If codigoError <> 500 Then
+            m_UltimaExcepcion = Excepciones(codigoError)
         End If
-        Return (Metodo)
+        Return (codigoError)
 
     End Function
 

@@ -263,9 +263,9 @@ Partial Public Class PdfNet
                                 If registro.Location <> Nothing Then signature.Location = registro.Location
                                 registro.CryptoDictionary = signature
 
-                                Dim esPrevioProcesamiento As Integer = 4000
+                                Dim estimatedSize As Integer = 4000
                                 Dim exclusions As New Hashtable
-                                exclusions(PdfName.CONTENTS) = esPrevioProcesamiento * 2 + 2
+                                exclusions(PdfName.CONTENTS) = estimatedSize * 2 + 2
                                 registro.PreClose(exclusions)
 
                                 ' the document digest, but we read only the bytes covered by the
@@ -286,7 +286,7 @@ Partial Public Class PdfNet
                                 Dim signedhash As Byte()
                                 signedhash = SignMsg(messageDigest.Hash, certificadoFirmaPKCS12Windows, False)
 
-                                Dim paddedSig As Byte() = New Byte(esPrevioProcesamiento - 1) {}
+                                Dim paddedSig As Byte() = New Byte(estimatedSize - 1) {}
                                 Dim dic2 As New PdfDictionary()
                                 Array.Copy(signedhash, 0, paddedSig, 0, signedhash.Length)
                                 dic2.Put(PdfName.CONTENTS, New PdfString(paddedSig).SetHexWriting(True))

@@ -36,7 +36,7 @@ Partial Public Class PdfNet
             Return 10
         End If
 
-        Dim bVerificadoTSA As Boolean = False
+        Dim bFalloTSA As Boolean = False
         Dim CSV As String = String.Empty
         ' The verification code is computed from the unsigned file at rutaPDF before anything is
         ' written. It is needed only for the metadata entry or when the custom visible text
@@ -103,7 +103,7 @@ Partial Public Class PdfNet
             End If
 
             Dim stamper As PdfStamper = Nothing
-            Dim bPrivKey As Boolean = False
+            Dim bFallo As Boolean = False
 
             Try
                 Dim b As Boolean = IsPDFADocument(reader)
@@ -205,7 +205,7 @@ Partial Public Class PdfNet
                     Dim dic2 As New PdfDictionary()
                     Try
 
-                        If Not bPrivKey Then
+                        If Not bFallo Then
                             'Elimina la parte de la informacion del certificado
                             Dim cp As New X509CertificateParser()
                             Dim chain As Org.BouncyCastle.X509.X509Certificate() = New Org.BouncyCastle.X509.X509Certificate() {cp.ReadCertificate(cert.RawData)}
@@ -300,11 +300,11 @@ Partial Public Class PdfNet
                     Catch ew As WebException
                         ' A WebException raised while signing is reported as code 11, the
                         ' time-stamping failure. Any other error is reported as code 5.
-                        bVerificadoTSA = True
-                        bPrivKey = True
+                        bFalloTSA = True
+                        bFallo = True
                     Catch ex As Exception
                         m_UltimaExcepcion = ex.Message
-                        bPrivKey = True
+                        bFallo = True
                     End Try
 
                     Try
@@ -313,13 +313,13 @@ Partial Public Class PdfNet
                         End If
                     Catch ex As Exception
                         m_UltimaExcepcion = "No se pudo ejecutar sap.Close(dic2). " + ex.Message
-                        bPrivKey = True
+                        bFallo = True
                     End Try
                 End If
 
                 ' For store certificates a successful result is copied over the original here.
                 ' File certificates are copied in the Finally block once the stamper is closed.
-                If bPrivKey = False Then
+                If bFallo = False Then
                     Try
                         If bUsuario = False Then
                             File.Copy(rutaNuevoPDF, rutaPDF, True)
@@ -329,7 +329,7 @@ Partial Public Class PdfNet
                         iExcepcion = 5
                     End Try
                 Else
-                    If bVerificadoTSA Then
+                    If bFalloTSA Then
                         m_UltimaExcepcion = Excepciones(11)
                         iExcepcion = 11
                     Else
@@ -340,11 +340,11 @@ Partial Public Class PdfNet
                 End If
 
             Catch ew As WebException
-                bPrivKey = True
+                bFallo = True
                 m_UltimaExcepcion = Excepciones(11)
                 iExcepcion = 11
             Catch ex As Exception
-                bPrivKey = True
+                bFallo = True
                 m_UltimaExcepcion = Excepciones(5)
                 iExcepcion = 5
             Finally
@@ -360,7 +360,7 @@ Partial Public Class PdfNet
 
                 End If
 
-                If bPrivKey = False Then
+                If bFallo = False Then
                     File.Copy(rutaNuevoPDF, rutaPDF, True)
                 End If
                 Try
@@ -394,7 +394,7 @@ Partial Public Class PdfNet
             Return 10
         End If
 
-        Dim bVerificadoTSA As Boolean = False
+        Dim bFalloTSA As Boolean = False
         Dim CSV As String = String.Empty
         If ponerMetadatoCSV OrElse (MostrarTextoPersonalizadoFirmaVisible AndAlso TextoPersonalizadoFirmaVisible.Contains("$CSV$")) Then
             CSV = obtenerHashDocumentoYCertificado(rutaCertificado, Password, rutaPDF)
@@ -464,7 +464,7 @@ Partial Public Class PdfNet
             End If
 
             Dim stamper As PdfStamper
-            Dim bPrivKey As Boolean = False
+            Dim bFallo As Boolean = False
 
             ' This method always signs in append mode and never encrypts.
             stamper = PdfStamper.CreateSignature(reader, fsNuevoPDF, vbNullChar, Nothing, True)
@@ -554,7 +554,7 @@ Partial Public Class PdfNet
                     Dim dic2 As New PdfDictionary()
                     Try
 
-                        If Not bPrivKey Then
+                        If Not bFallo Then
                             'Elimina la parte de la informacion del certificado
                             Dim cp As New X509CertificateParser()
                             Dim chain As Org.BouncyCastle.X509.X509Certificate() = New Org.BouncyCastle.X509.X509Certificate() {cp.ReadCertificate(cert.RawData)}
@@ -628,11 +628,11 @@ Partial Public Class PdfNet
 
                     Catch ew As WebException
 
-                        bVerificadoTSA = True
-                        bPrivKey = True
+                        bFalloTSA = True
+                        bFallo = True
                     Catch ex As Exception
                         m_UltimaExcepcion = ex.Message
-                        bPrivKey = True
+                        bFallo = True
                     End Try
 
                     Try
@@ -640,11 +640,11 @@ Partial Public Class PdfNet
                             appearance.Close(dic2)
                         End If
                     Catch
-                        bPrivKey = True
+                        bFallo = True
                     End Try
                 End If
 
-                If bPrivKey = False Then
+                If bFallo = False Then
                     Try
                         If bUsuario = False Then
                             File.Copy(rutaNuevoPDF, rutaPDF, True)
@@ -654,7 +654,7 @@ Partial Public Class PdfNet
                         iExcepcion = 5
                     End Try
                 Else
-                    If bVerificadoTSA Then
+                    If bFalloTSA Then
                         m_UltimaExcepcion = Excepciones(11)
                         iExcepcion = 11
                     Else
@@ -665,11 +665,11 @@ Partial Public Class PdfNet
                 End If
 
             Catch ew As WebException
-                bPrivKey = True
+                bFallo = True
                 m_UltimaExcepcion = Excepciones(11)
                 iExcepcion = 11
             Catch ex As Exception
-                bPrivKey = True
+                bFallo = True
                 m_UltimaExcepcion = Excepciones(5) + ". " + ex.Message
                 iExcepcion = 5
             Finally
@@ -680,7 +680,7 @@ Partial Public Class PdfNet
 
                     ' The signed side file replaces the original only for file certificates, on
                     ' success, and only when no stream was supplied.
-                    If bPrivKey = False AndAlso IsNothing(PDFstream) Then
+                    If bFallo = False AndAlso IsNothing(PDFstream) Then
                         File.Copy(rutaNuevoPDF, rutaPDF, True)
                     End If
                 End If

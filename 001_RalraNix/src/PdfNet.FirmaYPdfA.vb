@@ -44,7 +44,7 @@ Partial Public Class PdfNet
         End If
         ' Creamos el Certificado
         Dim x509Certificado As System.Security.Cryptography.X509Certificates.X509Certificate2
-        Dim webEx As Boolean
+        Dim fallo As Boolean
         Dim almacen As X509Store
         Dim pk12 As Pkcs12Store
         Dim [alias] As String
@@ -186,7 +186,7 @@ Partial Public Class PdfNet
                 Try
                     ' ponemos la parte visible de la firma
 
-                    If webEx = False Then
+                    If fallo = False Then
 
                         Dim certConverter As New X509CertificateParser
                         Dim cc(0) As Org.BouncyCastle.X509.X509Certificate
@@ -255,10 +255,10 @@ Partial Public Class PdfNet
                     End If
                 Catch ex As Net.WebException
                     Error_webEx = True
-                    webEx = True
+                    fallo = True
                 Catch ex As Exception
                     Me.m_UltimaExcepcion = ex.Message
-                    webEx = True
+                    fallo = True
                 End Try
                 Try
                     If UsoCertificadoDisco = True Then
@@ -267,11 +267,11 @@ Partial Public Class PdfNet
                         End If
                     End If
                 Catch ex As Exception
-                    webEx = True
+                    fallo = True
                 End Try
 
             End If
-            If webEx = False Then
+            If fallo = False Then
                 ' Copiamos el fichero de salida sobre el inicial
                 Try
                     If UsoCertificadoDisco = False Then
@@ -295,12 +295,12 @@ Partial Public Class PdfNet
             End If
 
         Catch webEx1 As System.Net.WebException
-            webEx = True
+            fallo = True
             Me.m_UltimaExcepcion = Excepciones(11)
             codError = 11
 
         Catch ex As Exception
-            webEx = True
+            fallo = True
             Me.m_UltimaExcepcion = Excepciones(5) + ". " + ex.Message
             codError = 5
         Finally
@@ -309,7 +309,7 @@ Partial Public Class PdfNet
                     stp.Close()
                 End If
                 ' Copiamos el fichero de salida sobre el inicial
-                If webEx = False Then System.IO.File.Copy(rutaFicheroSalida, rutaPDF, True)
+                If fallo = False Then System.IO.File.Copy(rutaFicheroSalida, rutaPDF, True)
             End If
 
             Try

@@ -259,7 +259,7 @@ Partial Public Class PdfNet
             If (Value Is Nothing) Then
                 Value = String.Empty
             End If
-            Dim EncriptedPathToCert As String = String.Empty
+            Dim passwordCodificado As String = String.Empty
             'Redistribución de caracteres
             Dim PosEncriptacion As Integer = 0     'hasta nueve
             ' Each character is shifted by an offset picked from a cycle of ten, by its position
@@ -272,29 +272,29 @@ Partial Public Class PdfNet
                 End If
                 Select Case PosEncriptacion
                     Case 0
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 15)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 15)
                     Case 1
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 1)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 1)
                     Case 2
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 17)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 17)
                     Case 3
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 6)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 6)
                     Case 4
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 3)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 3)
                     Case 5
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 7)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 7)
                     Case 6
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 10)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 10)
                     Case 7
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 11)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 11)
                     Case 8
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 9)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 9)
                     Case 9
-                        EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) + 14)
+                        passwordCodificado = passwordCodificado & Chr(Asc(item) + 14)
                 End Select
                 PosEncriptacion += 1
             Next
-            m_PasswordSelladoTiempo = EncriptedPathToCert
+            m_PasswordSelladoTiempo = passwordCodificado
         End Set
     End Property
     ''' <summary>
@@ -610,7 +610,7 @@ Partial Public Class PdfNet
     End Function
 
     Private Function obtenerPassword(ByVal cadenaCodificada As String) As String
-        Dim EncriptedPathToCert As String = String.Empty
+        Dim passwordCodificado As String = String.Empty
         'Redistribución de caracteres
         Dim PosEncriptacion As Integer = 0     'hasta nueve
         ' These offsets must mirror the setter of PasswordSelladoTiempo exactly, position by
@@ -623,29 +623,29 @@ Partial Public Class PdfNet
             End If
             Select Case PosEncriptacion
                 Case 0
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 15)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 15)
                 Case 1
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 1)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 1)
                 Case 2
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 17)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 17)
                 Case 3
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 6)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 6)
                 Case 4
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 3)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 3)
                 Case 5
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 7)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 7)
                 Case 6
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 10)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 10)
                 Case 7
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 11)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 11)
                 Case 8
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 9)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 9)
                 Case 9
-                    EncriptedPathToCert = EncriptedPathToCert & Chr(Asc(item) - 14)
+                    passwordCodificado = passwordCodificado & Chr(Asc(item) - 14)
             End Select
             PosEncriptacion += 1
         Next
-        Return EncriptedPathToCert
+        Return passwordCodificado
     End Function
 
     ''' <summary>

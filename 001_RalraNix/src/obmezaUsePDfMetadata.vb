@@ -22,8 +22,8 @@ Public Module obmezaUsePDfMetadata
         ' Array stores section based strRecords
         Dim strArray As New List(Of String)
 
-        ' Initialize count
-        Dim secCount As Boolean = False
+        ' Not inside the section yet
+        Dim enSeccion As Boolean = False
 
         ' Open .ini file for reading; Using closes it even if a read fails
         Using fIn As New StreamReader(inifile, System.Text.Encoding.Default)
@@ -36,10 +36,10 @@ Public Module obmezaUsePDfMetadata
 
                 ' Checks for the section user speicified
                 If LCase(strRecords) = "[" & LCase(section) & "]" Then
-                    secCount = True
+                    enSeccion = True
 
                     ' Parse data from the section until the next section is encountered
-                ElseIf secCount AndAlso Trim(strRecords) <> "" AndAlso Mid(strRecords, 1, 1) <> "[" Then
+                ElseIf enSeccion AndAlso Trim(strRecords) <> "" AndAlso Mid(strRecords, 1, 1) <> "[" Then
 
                     ' The limit of 2 keeps any further "=" inside the value. A line with no "=",
                     ' such as a comment, has no value and is skipped.
@@ -52,7 +52,7 @@ Public Module obmezaUsePDfMetadata
 
                 ElseIf Trim(strRecords) <> "" Then
                     ' Only a new header ends the section; blank lines inside it are skipped.
-                    secCount = False
+                    enSeccion = False
                 End If
             Loop
 
