@@ -508,17 +508,17 @@ Partial Public Class PdfNet
                         ' Cargamos la imagen en un array de bytes
                         ' usando el método FreeImage.AcquireMemory()
                         Dim mem_ptr As System.IntPtr = System.IntPtr.Zero
-                        Dim lel As Integer = 0
-                        FreeImage.AcquireMemory(imageStream, mem_ptr, lel)
-                        If lel = 0 Then
+                        Dim longitud As Integer = 0
+                        FreeImage.AcquireMemory(imageStream, mem_ptr, longitud)
+                        If longitud = 0 Then
                             FreeImage.SaveToMemory(FREE_IMAGE_FORMAT.FIF_BMP, bitmap, imageStream, 0)
                             mem_ptr = System.IntPtr.Zero
-                            lel = 0
-                            FreeImage.AcquireMemory(imageStream, mem_ptr, lel)
+                            longitud = 0
+                            FreeImage.AcquireMemory(imageStream, mem_ptr, longitud)
                         End If
-                        ' As above, this holds lel + 1 bytes, and only lel are copied.
-                        Dim arrayBytes(lel) As Byte
-                        System.Runtime.InteropServices.Marshal.Copy(mem_ptr, arrayBytes, 0, lel)
+                        ' As above, this holds longitud + 1 bytes, and only longitud are copied.
+                        Dim arrayBytes(longitud) As Byte
+                        System.Runtime.InteropServices.Marshal.Copy(mem_ptr, arrayBytes, 0, longitud)
 
                         ' ...y cargamos los datos del array de bytes en un MemoryStream 
                         Dim memStreamEX As New System.IO.MemoryStream(arrayBytes)

@@ -121,7 +121,7 @@ Partial Public Class PdfNet
                         textoCSVDocumento = obtenerHashDocumentoYCertificado(certificado, rutaPDF)
                     End If
 
-                    'A¤adimos el metadato de PdfNet en caso de ser indicado
+                    'Añadimos el metadato de PdfNet en caso de ser indicado
                     If Not esPDFADocument Then
                         If ponerMetadatoCSV = True Then
                             If Not String.IsNullOrEmpty(textoCSVDocumento) Then
@@ -239,7 +239,7 @@ Partial Public Class PdfNet
 
                 Else 'Se marca fallo si ponemos el certificado incorrecto
 
-                    'A¤adimos el metadato de PdfNet en caso de ser indicado
+                    'Añadimos el metadato de PdfNet en caso de ser indicado
                     If Not esPDFADocument Then
                         If oMetaDatos.bYaInicializado Then
                             stamper.MoreInfo = oMetaDatos.ObtenerInfo()
@@ -336,7 +336,7 @@ Partial Public Class PdfNet
 
                         Dim stamper As New PdfStamper(reader, streamSalida)
 
-                        'A¤adimos el metadato de PdfNet en caso de ser indicado
+                        'Añadimos el metadato de PdfNet en caso de ser indicado
                         If oMetaDatos.bYaInicializado Then
                             Dim DatosPrevios As Hashtable = oMetaDatos.ObtenerInfo()
 
@@ -411,7 +411,7 @@ Partial Public Class PdfNet
                         ' used.
                         stamper.SetEncryption(System.Text.Encoding.ASCII.GetBytes(passwordEncriptacionUsuario), System.Text.Encoding.ASCII.GetBytes(passwordEncriptacionPropietario), PdfWriter.ALLOW_PRINTING, PdfWriter.ENCRYPTION_AES_128)
 
-                        'A¤adimos el metadato de PdfNet en caso de ser indicado
+                        'Añadimos el metadato de PdfNet en caso de ser indicado
                         If oMetaDatos.bYaInicializado Then
                             Dim DatosPrevios As Hashtable = oMetaDatos.ObtenerInfo()
                             stamper.MoreInfo = DatosPrevios
@@ -539,7 +539,7 @@ Partial Public Class PdfNet
                         textoCSVDocumento = obtenerHashDocumentoYCertificado(certificado, rutaPDF)
                     End If
 
-                    'A¤adimos el metadato de PdfNet en caso de ser indicado
+                    'Añadimos el metadato de PdfNet en caso de ser indicado
                     If Not esPDFADocument Then
                         If ponerMetadatoCSV = True Then
                             If Not String.IsNullOrEmpty(textoCSVDocumento) Then
@@ -636,7 +636,7 @@ Partial Public Class PdfNet
 
                 Else 'Se marca fallo si ponemos el certificado incorrecto
 
-                    'A¤adimos el metadato de PdfNet en caso de ser indicado
+                    'Añadimos el metadato de PdfNet en caso de ser indicado
                     If Not esPDFADocument Then
                         If oMetaDatos.bYaInicializado Then
                             stamper.MoreInfo = oMetaDatos.ObtenerInfo()

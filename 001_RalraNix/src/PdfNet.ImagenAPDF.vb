@@ -41,11 +41,8 @@ Partial Public Class PdfNet
             Return Nothing
         End If
 
-        Dim iError As Long = -100
-        Dim iRet As Integer = 0
-
         'CREAMOS EL DIRECTORIO DESTINO SI NO EXISTE
-        iRet = ResolverRuta(rutaPDF)
+        ResolverRuta(rutaPDF)
 
         Dim rectImage As iTextSharp.text.Rectangle
         Dim fimt As FIMULTIBITMAP
@@ -208,11 +205,8 @@ Public Function ConvertirImagenAPDF(ByVal fTiff As FIBITMAP, ByRef rutaPDF As St
             Return Nothing
         End If
 
-        Dim iError As Long = -100
-        Dim iRet As Integer = 0
-
         'CREAMOS EL DIRECTORIO DESTINO SI NO EXISTE
-        iRet = ResolverRuta(rutaPDF)
+        ResolverRuta(rutaPDF)
 
         Dim bmt As FIBITMAP
         Dim fimt As FIMULTIBITMAP
