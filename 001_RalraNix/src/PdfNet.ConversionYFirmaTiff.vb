@@ -414,10 +414,10 @@ Partial Public Class PdfNet
 
                         If Me.usarServicioSelladoTiempo Then
                             Dim certificadoDigitalP12 As New Org.BouncyCastle.Pkcs.Pkcs12Store
-                            Dim alias7 As String = certs(0).SubjectDN.ToString
+                            Dim aliasFirma As String = certs(0).SubjectDN.ToString
                             Dim entradaCertificado As New Org.BouncyCastle.Pkcs.X509CertificateEntry(certs(0))
-                            certificadoDigitalP12.SetCertificateEntry(alias7, entradaCertificado)
-                            certificadoDigitalP12.SetKeyEntry(alias7, New Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(pk), _
+                            certificadoDigitalP12.SetCertificateEntry(aliasFirma, entradaCertificado)
+                            certificadoDigitalP12.SetKeyEntry(aliasFirma, New Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(pk), _
                                     New Org.BouncyCastle.Pkcs.X509CertificateEntry() {entradaCertificado})
 
                             Dim generadorAleatorio As New Org.BouncyCastle.Security.SecureRandom

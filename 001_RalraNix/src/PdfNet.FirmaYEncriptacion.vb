@@ -106,8 +106,8 @@ Partial Public Class PdfNet
             Dim bFallo As Boolean = False
 
             Try
-                Dim b As Boolean = IsPDFADocument(reader)
-                If b Then
+                Dim esPDFADocument As Boolean = IsPDFADocument(reader)
+                If esPDFADocument Then
                     ' PDF/A documents are signed as an incremental update, appending to the
                     ' original bytes, and are never encrypted. Only non-PDF/A documents are
                     ' rewritten with AES-128 encryption that permits printing only. A null
@@ -120,7 +120,7 @@ Partial Public Class PdfNet
 
                 ' Document info and XMP metadata are only replaced on non-PDF/A output, so an
                 ' incremental PDF/A signature leaves its metadata untouched.
-                If Not b Then
+                If Not esPDFADocument Then
                     If oMetaDatos.bYaInicializado Then
                         stamper.MoreInfo = oMetaDatos.ObtenerInfo()
                         stamper.XmpMetadata = oMetaDatos.ObtenerStream
@@ -165,7 +165,7 @@ Partial Public Class PdfNet
                     appearance.Location = m_Localizacion
 
                     If FirmaVisible Then
-                        If b Then
+                        If esPDFADocument Then
                             prepararFirmaVisiblePDFA(reader, appearance)
                             Dim oMetadatosDocumento As New CMetaDatos(reader.Info)
                             Dim ValorMetaCSV As String = oMetadatosDocumento.ObtenerMetadato(C_TituloMetadatoCSV)
@@ -214,7 +214,7 @@ Partial Public Class PdfNet
                             appearance.Location = m_Localizacion
 
                             If FirmaVisible Then
-                                If b Then
+                                If esPDFADocument Then
                                     prepararFirmaVisiblePDFA(reader, appearance)
                                     Dim oMetadatosDocumento As New CMetaDatos(reader.Info)
                                     Dim ValorMetaCSV As String = oMetadatosDocumento.ObtenerMetadato(C_TituloMetadatoCSV)
@@ -469,16 +469,16 @@ Partial Public Class PdfNet
             ' This method always signs in append mode and never encrypts.
             stamper = PdfStamper.CreateSignature(reader, fsNuevoPDF, vbNullChar, Nothing, True)
             Try
-                Dim b As Boolean
+                Dim esPDFADocument As Boolean
                 ' Stream input is never checked for PDF/A, so its metadata is always replaced when
                 ' oMetaDatos is initialized.
                 If Not IsNothing(PDFstream) Then
-                    b = False 'No se añaden los metadatos (Posiblemente porque ya se hayan realizado en otro proceso y sea PDF/A)
+                    esPDFADocument = False 'No se añaden los metadatos (Posiblemente porque ya se hayan realizado en otro proceso y sea PDF/A)
                 Else
-                    b = IsPDFADocument(reader)
+                    esPDFADocument = IsPDFADocument(reader)
                 End If
 
-                If b = False Then
+                If esPDFADocument = False Then
                     If oMetaDatos.bYaInicializado Then
                         stamper.MoreInfo = oMetaDatos.ObtenerInfo()
                         stamper.XmpMetadata = oMetaDatos.ObtenerStream
@@ -520,7 +520,7 @@ Partial Public Class PdfNet
                     appearance.Location = m_Localizacion
 
                     If FirmaVisible Then
-                        If b Then
+                        If esPDFADocument Then
                             prepararFirmaVisiblePDFA(reader, appearance)
                             Dim oMetadatosDocumento As New CMetaDatos(reader.Info)
                             Dim ValorMetaCSV As String = oMetadatosDocumento.ObtenerMetadato(C_TituloMetadatoCSV)
@@ -563,7 +563,7 @@ Partial Public Class PdfNet
                             appearance.Location = m_Localizacion
 
                             If FirmaVisible Then
-                                If b Then
+                                If esPDFADocument Then
                                     prepararFirmaVisiblePDFA(reader, appearance)
                                     Dim oMetadatosDocumento As New CMetaDatos(reader.Info)
                                     Dim ValorMetaCSV As String = oMetadatosDocumento.ObtenerMetadato(C_TituloMetadatoCSV)

@@ -102,8 +102,8 @@ Partial Public Class PdfNet
 
         ' Cargamos la paridad de claves de la clase publica y privada del certificad
         Try
-            Dim PDFESPDFA As Boolean = IsPDFADocument(reader)
-            If PDFESPDFA = False Then
+            Dim esPDFADocument As Boolean = IsPDFADocument(reader)
+            If esPDFADocument = False Then
                 If Me.oMetaDatos.bYaInicializado Then
                     stp.MoreInfo = Me.oMetaDatos.ObtenerInfo
                     stp.XmpMetadata = Me.oMetaDatos.ObtenerStream
@@ -150,7 +150,7 @@ Partial Public Class PdfNet
 
                 ' Si proceden creamos la firma Visible
                 If (FirmaVisible <> Nothing) AndAlso FirmaVisible Then
-                    If PDFESPDFA Then
+                    If esPDFADocument Then
                         prepararFirmaVisiblePDFA(reader, appearance)
                         ' Cargamos los metadatos porque en la versión PDF/A ya existen los metadatos y puede que contenga el CSV.
                         Dim OMetaDatos_Pdf As New CMetaDatos(reader.Info)
@@ -200,7 +200,7 @@ Partial Public Class PdfNet
                         appearance.Location = m_Localizacion
 
                         If (FirmaVisible <> Nothing) AndAlso FirmaVisible Then
-                            If PDFESPDFA Then
+                            If esPDFADocument Then
                                 prepararFirmaVisiblePDFA(reader, appearance)
                                 ' Cargamos los metadatos porque en la versión PDF/A ya existen los metadatos y puede que contenga el CSV.
                                 Dim OMetaDatos_Pdf As New CMetaDatos(reader.Info)

@@ -37,12 +37,12 @@ Public Class TSASign
 
         Dim hash As Security.Cryptography.HashAlgorithm = New Security.Cryptography.SHA1CryptoServiceProvider()
         Dim rg As Stream = sap.RangeStream
-        Dim Offset As Integer = 0
+        Dim leidos As Integer = 0
         Dim buf(8191) As Byte
-        Offset = rg.Read(buf, 0, 8192)
-        While Offset > 0
-            hash.TransformBlock(buf, 0, Offset, buf, 0)
-            Offset = rg.Read(buf, 0, 8192)
+        leidos = rg.Read(buf, 0, 8192)
+        While leidos > 0
+            hash.TransformBlock(buf, 0, leidos, buf, 0)
+            leidos = rg.Read(buf, 0, 8192)
         End While
 
         hash.TransformFinalBlock(buf, 0, 0)
