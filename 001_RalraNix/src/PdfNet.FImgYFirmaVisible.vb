@@ -33,7 +33,7 @@ Partial Public Class PdfNet
 
         Dim documentoFreeImagen As Document
 
-        Dim clavePrivadaCertificadoPKCS12 As Pkcs12Store
+        Dim almacenPKCS12 As Pkcs12Store
         Dim aliasCertificadoFirmaPKCS12 As String
         Dim certificadoFirmaPKCS12Windows As System.Security.Cryptography.X509Certificates.X509Certificate2
 
@@ -145,7 +145,7 @@ Partial Public Class PdfNet
 
                     If certFisico Then
                         Using fsCertificado As New System.IO.FileStream(rutCertificado, IO.FileMode.Open, IO.FileAccess.Read)
-                            clavePrivadaCertificadoPKCS12 = New Pkcs12Store(fsCertificado, password.ToCharArray())
+                            almacenPKCS12 = New Pkcs12Store(fsCertificado, password.ToCharArray())
                         End Using
                     End If
 
@@ -153,16 +153,16 @@ Partial Public Class PdfNet
                         Dim registro As PdfSignatureAppearance = firmador.SignatureAppearance
 
                         If certFisico Then
-                            For Each aliasEnAlmacen As String In clavePrivadaCertificadoPKCS12.Aliases
+                            For Each aliasEnAlmacen As String In almacenPKCS12.Aliases
                                 aliasCertificadoFirmaPKCS12 = aliasEnAlmacen
-                                If clavePrivadaCertificadoPKCS12.IsKeyEntry(aliasCertificadoFirmaPKCS12) Then
+                                If almacenPKCS12.IsKeyEntry(aliasCertificadoFirmaPKCS12) Then
                                     Exit For
                                 End If
                             Next
 
                             ' Obtenemos una clave privada de un archivo PKCS#12 o PFX
-                            Dim clavePrivada As Org.BouncyCastle.Crypto.AsymmetricKeyParameter = clavePrivadaCertificadoPKCS12.GetKey(aliasCertificadoFirmaPKCS12).Key
-                            Dim materialCertificado As X509CertificateEntry() = clavePrivadaCertificadoPKCS12.GetCertificateChain(aliasCertificadoFirmaPKCS12)
+                            Dim clavePrivada As Org.BouncyCastle.Crypto.AsymmetricKeyParameter = almacenPKCS12.GetKey(aliasCertificadoFirmaPKCS12).Key
+                            Dim materialCertificado As X509CertificateEntry() = almacenPKCS12.GetCertificateChain(aliasCertificadoFirmaPKCS12)
                             Dim largoCadena As Integer = materialCertificado.Length - 1
                             Dim cadenaX509 As Org.BouncyCastle.X509.X509Certificate() = New Org.BouncyCastle.X509.X509Certificate(largoCadena) {}
 
