@@ -161,6 +161,13 @@ Public Class PdfNetTests
     End Sub
 
     <Fact>
+    Public Sub ConvertirPDFYPDFA_SeExportanConSuNombreEnMinuscula()
+        ' C# and reflection see one spelling for all overloads; Visual Basic takes it from the first declaration it compiles.
+        Dim nombres = GetType(PdfNet).GetMethods().Select(Function(m) m.Name).Where(Function(n) n.ToLower() = "convertirpdf" OrElse n.ToLower() = "convertirpdfa")
+        Assert.Equal(New String() {"convertirPDF", "convertirPDFA"}, nombres.Distinct().OrderBy(Function(n) n, StringComparer.Ordinal))
+    End Sub
+
+    <Fact>
     Public Sub ConvertirPDF_EscalaCadaEjeConSuResolucionYLeeElTextoDelFichero()
         ' A fax page: 100 dpi across and 200 dpi down (3937 and 7874 dots per metre in the BMP header), so its
         ' page is 144 x 144 pt.

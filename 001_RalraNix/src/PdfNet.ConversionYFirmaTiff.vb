@@ -29,7 +29,7 @@ Partial Public Class PdfNet
     ''' 500: Error interno.
     ''' </returns>
     <ComVisible(True)> _
-    Public Function ConvertirPDF(ObjVarios() As String, ByRef rutaPDF As String) As Integer
+    Public Function convertirPDF(ObjVarios() As String, ByRef rutaPDF As String) As Integer
         If Not validado Then
             m_UltimaExcepcion = Excepciones(10)
             Return 10

@@ -33,7 +33,7 @@ Partial Public Class PdfNet
     ''' 10: No se ha validado el certificado. No se ha iniciado con validar()
     ''' </returns>
     ''' <remarks></remarks>
-    <ComVisible(True)> Public Function ConvertirPDFA(ObjVarios() As String, ByRef rutaPDF As String, Optional agnadirMetadatos As Boolean = False) As Integer
+    <ComVisible(True)> Public Function convertirPDFA(ObjVarios() As String, ByRef rutaPDF As String, Optional agnadirMetadatos As Boolean = False) As Integer
         If (Not validado) Then
             m_UltimaExcepcion = Excepciones(10)
             Return 10
